@@ -1,0 +1,66 @@
+''' <summary>
+''' Passes when at least one child fails, that is, it negates the AND of its children.
+''' </summary>
+Public Class NotChecksCollection
+    Inherits ChecksCollection
+
+#Region "Functions"
+
+    ''' <summary>
+    ''' For example, children passing and failing give True. When all children pass, or the group is
+    ''' empty, the result is False.
+    ''' </summary>
+    Public Overrides Function Evaluate(ByVal row As Integer) As Boolean
+
+        If Not Column Is Nothing Then
+            Me.CurrentValue = Column(row)
+        End If
+
+        For Each g As GeneralChecker In Me
+            If (Not g.Evaluate(row)) Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+#End Region
+
+#Region "New"
+    Public Sub New(ByVal parent As GeneralChecker)
+        MyBase.New(New List(Of GeneralChecker), parent)
+    End Sub 'New
+
+    Public Sub New(ByVal checks As ICollection(Of GeneralChecker), ByVal parent As IDataRule)
+        MyBase.New(checks, parent)
+    End Sub 'New
+
+#End Region
+
+#Region "Variables"
+
+#Region "Members"
+
+    Public Overrides ReadOnly Property Type() As DataRuleType
+        Get
+            Return DataRuleType.NotContainer
+        End Get
+    End Property
+
+#End Region
+
+#End Region
+
+    Public Overrides ReadOnly Property RuleName() As String
+        Get
+            Return "Not"
+        End Get
+    End Property
+
+    Protected Overrides ReadOnly Property OperatorText() As String
+        Get
+            Return "NOT"
+        End Get
+    End Property
+
+End Class
