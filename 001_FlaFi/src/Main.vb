@@ -7,6 +7,7 @@ Public Delegate Sub NotifyUserSub(ByVal message As String)
 
 Module Main
     Private _validation_complete As Boolean
+    Private silent As Boolean
     Public NotifyUser As NotifyUserSub
     Private Const LineSeparator As String = "--------------------------------------------"
     Const pSilent As String = "-silent"
@@ -32,7 +33,6 @@ Module Main
 
     Function Main(ByVal CmdArgs() As String) As Integer
         'Main Sub, called at application starup.
-        Dim silent As Boolean
         Dim schema_path As String = Nothing
         'NotifyUser is the method called to provide feedback, but it needs a method to call.
         NotifyUser = AddressOf Console.WriteLine
@@ -181,9 +181,8 @@ halt:
         Else
             SetErrorLevel(ErrorLevel.ExecutionError)
             NotifyUser("Errors during execution of file " & DirectCast(sender, FlatFile).Name & ":")
-            ' A failing file marks the whole run complete, so Main's wait loop ends at the first
-            ' failing file.
-            AllChecksCompleate(files, New SchemaValidatedEventArgs(False))
+            ' The run stops at the first failing file. Main's wait loop ends when the schema
+            ' reports, once the execution log is written.
         End If
     End Sub
     Public Sub ProcessingFile(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
@@ -215,6 +214,7 @@ halt:
         End If
     End Sub
     Public Sub ConsoleCleanLine()
+        If silent Then Exit Sub
         Dim x As Integer = 0
         Console.CursorLeft = 0
         ' Blanks columns 0 to 20 (21 spaces). Text reaching further right stays on screen.
@@ -232,6 +232,7 @@ halt:
     Public Sub NoOutput(ByVal message As String)
     End Sub
     Private Sub files_Validated(ByVal sender As Object, ByVal e As SchemaValidatedEventArgs) Handles files.Validated
+        If Not e.Result Then SetErrorLevel(ErrorLevel.ExecutionError)
         _validation_complete = True
     End Sub
 End Module

@@ -101,10 +101,10 @@ Public Class CardinalityQueryChecker : Inherits QueryChecker
 
     Public Property Condition() As FlatFileLibrary.EnumOperator
         Get
-            Return _cond.Operator
+            Return _cond.ConditionOperator
         End Get
         Set(ByVal value As FlatFileLibrary.EnumOperator)
-            _cond.Operator = value
+            _cond.ConditionOperator = value
         End Set
     End Property
 
@@ -114,7 +114,7 @@ Public Class CardinalityQueryChecker : Inherits QueryChecker
         node.Attributes.Append(count)
 
         Dim cond As XmlAttribute = Document.CreateAttribute("Condition")
-        cond.Value = FlatFileLibrary.Condition.GetOperatorType(_cond.Operator)
+        cond.Value = FlatFileLibrary.Condition.GetOperatorType(_cond.ConditionOperator)
         node.Attributes.Append(cond)
     End Sub
 End Class

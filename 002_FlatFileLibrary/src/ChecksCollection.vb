@@ -139,8 +139,8 @@ Partial Public MustInherit Class ChecksCollection
     End Property
 
     ''' <summary>
-    ''' Children are joined on new lines by _oper_txt and wrapped in parentheses only when there are
-    ''' two or more. For example, children "a" and "b" give "(a " &amp; vbCrLf &amp; _oper_txt &amp;
+    ''' Children are joined on new lines by OperatorText and wrapped in parentheses only when there are
+    ''' two or more. For example, children "a" and "b" give "(a " &amp; vbCrLf &amp; OperatorText &amp;
     ''' " b)". A NOT group gets a "NOT " prefix.
     ''' </summary>
     Public Overrides ReadOnly Property DataRuleMessage() As String
@@ -151,7 +151,7 @@ Partial Public MustInherit Class ChecksCollection
             If _checks Is Nothing Then Return Nothing
 
             For Each g In _checks
-                If Not first Then str &= " " & vbCrLf & _oper_txt & " "
+                If Not first Then str &= " " & vbCrLf & OperatorText & " "
                 str &= g.DataRuleMessage
                 first = False
             Next

@@ -47,9 +47,7 @@ Public Class CompareChecker
         '-----------------------------------------------
         'Reading the ToCompare column
         '-----------------------------------------------
-        If def.GetAttribute("Column", "") Is Nothing Then 'If comparing to itself
-
-            _my_column = Me.Column 'Compare to itself
+        If String.IsNullOrEmpty(def.GetAttribute("Column", "")) Then 'With two Column children
 
             ' The first child element names the checked column.
             If def.MoveToFirstChild Then
@@ -309,8 +307,12 @@ Public Class CompareChecker
     Private _ref_column_str As String
     Private _ref_column_index As Integer
     Private _my_column As DataColumn
-    Private _ref_link As Table.Link
-    Private _my_link As Table.Link
+    Private _ref_link As FileLink
+    Private _my_link As FileLink
+    Private _ref_column As DataColumn
+    Private _my_column_str As String
+    Private _my_column_index As Integer = -1
+    Private _cond As Condition
 
 #End Region
 

@@ -12,7 +12,7 @@ Module ConditionDateFormat
     End Sub
 
     Public Function CompileDateFormats() As String()
-        Return CompileDateFormats("dd", "mm", "yyyy")
+        Return Array.ConvertAll(CompileDateFormats("dd", "MM", "yyyy"), Function(format) format.Replace("[", "").Replace("]", ""))
     End Function
 
     Public Function CompileRegExpDateFortmats() As String()

@@ -60,7 +60,7 @@ Public Shared Function Create(ByVal benchmark As String, ByVal condition As Enum
             Case EnumBenchmarkType.DateType
                 ' The format index is kept so that later first values are parsed with the same
                 ' date pattern.
-                oCondition = New DateCondition(CType(benchmark, Date), IsDateFormat(benchmark))
+                oCondition = New DateCondition(Date.ParseExact(benchmark, ConditionDateFormat.DateFormats(IsDateFormat(benchmark)), CultureInfo.InvariantCulture), IsDateFormat(benchmark))
             Case EnumBenchmarkType.DateArray
                 oCondition = New DateCondition(benchmark, IsDateFormat(benchmark))
             Case EnumBenchmarkType.Numeric

@@ -35,7 +35,7 @@ Public Class Connection
             Return _connection_string
         End Get
     End Property
-    ReadOnly Property b() As OleDb.OleDbConnection
+    ReadOnly Property Connection() As OleDb.OleDbConnection
         Get
             Return _connection
         End Get

@@ -16,6 +16,7 @@ Public Class DataColumn
     Private _data_source As DataTable
     Private _index_in_file As Integer = -1
     Private _format As String
+    Private _checks As AndChecksCollection
 
     Public Sub New(ByVal dataSource As DataTable, ByVal index As Integer)
         MyBase.New(dataSource, index)
@@ -214,6 +215,19 @@ Public Class DataColumn
         Next
         Return True
     End Function
+    ''' <summary>
+    ''' Puts the column into its table's columns to load.
+    ''' </summary>
+    Public Function Initiate() As Boolean
+        Datasource.AddColumnToLoad(Me)
+        Return True
+    End Function
+    ''' <summary>
+    ''' Adds the rule to the column's checks.
+    ''' </summary>
+    Public Sub AddRule(ByVal rule As GeneralChecker)
+        _checks.Add(rule)
+    End Sub
     Public Function InitiateInRules() As Boolean
         For Each check As GeneralChecker In _checks
             If Not check.InitiateMyColumns() Then Return False

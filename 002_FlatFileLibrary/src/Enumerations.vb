@@ -95,6 +95,14 @@ Public Enum FieldConditionType
     Value
 End Enum
 
+''' <summary>
+''' Codes logged with the execution errors they name.
+''' </summary>
+Public Enum FlatFileErrorCodes
+    [WrongActionName]
+    [InvalidFormatInAction]
+End Enum
+
 Public Enum XsltLocation
     Home
     Online

@@ -21,7 +21,7 @@ Public Class FileColumn : Inherits DataColumn
             If Not Name Like "*.*" Then
                 Me.File = file
             Else
-                Me.File = file.Datasources.Item(FlatFile.GetFileAlias(Name))
+                Me.File = file.Datasources.File(FlatFile.GetFileAlias(Name))
                 Name = GetColumnName(Name)
             End If
         Else

@@ -16,16 +16,16 @@ Public Class FixedPositionFile
     ''' <returns>The array with the values.</returns>
     ''' <remarks></remarks>
     Public Overrides Function SplitLine(ByVal line As String) As String()
-        ' Returns Nothing when no columns are defined. Every column Index must lie from 0 to
+        ' Returns Nothing when no columns are defined. Every column IndexInFile must lie from 0 to
         ' Columns.Count - 1, otherwise a FileFormatException is thrown.
         If Not Columns Is Nothing Then
             Dim result(Columns.Count - 1) As String
             Dim col As FixedPositionFileColumn
             For Each col In Me.Columns
-                If col.Index > -1 AndAlso col.Index < result.Length Then
+                If col.IndexInFile > -1 AndAlso col.IndexInFile < result.Length Then
                     ' Mid is 1-based. A line shorter than the column gives a shorter or empty
                     ' value instead of failing.
-                    result(col.Index) = Mid(line, col.StartAt, col.Length)
+                    result(col.IndexInFile) = Mid(line, col.StartAt, col.Length)
                 Else
                     Throw New FileFormatException("Could not split the line as column:" & col.FullName & " index is out of range")
 
@@ -60,14 +60,14 @@ Public Class FixedPositionFile
         For Each col In Me.Columns
             'if the column is also in the row
 
-            If col.Index > -1 AndAlso col.Index < valuesArray.Count Then
-                ' The value is found by walking the collection to position col.Index, since
+            If col.IndexInFile > -1 AndAlso col.IndexInFile < valuesArray.Count Then
+                ' The value is found by walking the collection to position col.IndexInFile, since
                 ' ICollection has no indexer.
                 pos = 0
                 'loop through all values
                 For Each field As String In valuesArray
                     'when the value reaches the position of the column
-                    If pos = col.Index Then
+                    If pos = col.IndexInFile Then
                         'if the line has the appropriate length, add the value
                         '.e.g if col1 has start at 1 and col2  on 5 then
                         'if the length of the result is blank add Col#1 "    " then Col#2
@@ -136,6 +136,8 @@ Public Class FixedPositionFileColumn
     ''' </summary>
     Sub New(ByVal definition As System.Xml.XPath.IXPathNavigable, ByVal file As FlatFile)
         MyBase.New(definition, file)
+        ' Without an Index attribute the column's value is at its place among the file's columns.
+        If IndexInFile < 0 Then IndexInFile = file.Columns.Count
         Dim definitionNav As System.Xml.XPath.XPathNavigator = definition.CreateNavigator
 
         Dim res As Boolean

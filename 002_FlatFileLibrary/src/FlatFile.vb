@@ -490,7 +490,7 @@ Imports System.ComponentModel.TypeDescriptor
         ' copy overwrites an existing target. Only IOException is caught.
         If String.IsNullOrEmpty(destinationPath) Then Return True
         Try
-            File.Copy(Path & _name, destinationPath, True)
+            File.Copy(GetFullPath(), destinationPath, True)
         Catch e As IOException
             logger.LogError("Failed to copy file: """ & Path & _name & """ to: """ & destinationPath & """", "CopyOriginalFile")
             Return False
@@ -701,7 +701,7 @@ Imports System.ComponentModel.TypeDescriptor
 
     Public ReadOnly Property Exists() As Boolean
         Get
-            Return File.Exists(Path & Name)
+            Return File.Exists(GetFullPath())
         End Get
     End Property
     ''' <summary>
@@ -718,7 +718,15 @@ Imports System.ComponentModel.TypeDescriptor
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Validated is raised with False when the file's checks fail.
+    ''' </summary>
     Public Function RunChecks(ByVal wait As AutoResetEvent) As Boolean
+        RunChecks = CheckFile(wait)
+        If Not RunChecks Then OnValidated(New FileValidatedEventArgs(False))
+    End Function
+
+    Private Function CheckFile(ByVal wait As AutoResetEvent) As Boolean
         'Ensure that settings whether to do not run checks for the file 
         'and to export valid records are not conflicting.
         If _is_lookup Then Return True

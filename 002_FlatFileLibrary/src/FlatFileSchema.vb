@@ -227,18 +227,20 @@ Public Class FlatFileSchema
     ''' <summary>
     ''' Resolves paths against the schema file's folder. "data\a.txt" becomes "&lt;schema
     ''' folder&gt;\data\a.txt", and "a.txt" becomes "&lt;schema folder&gt;\a.txt". A path with a
-    ''' drive ("C:\x\a.txt") or starting with "\\" is returned unchanged. Null or empty input
-    ''' gives Nothing.
+    ''' drive ("C:\x\a.txt") or starting with "\\" is returned unchanged, and so is one starting
+    ''' with "/" but for its backslashes, which become "/". A resolved path takes the system's
+    ''' separator. Null or empty input gives Nothing.
     ''' </summary>
     Public Function UnrootPath(ByVal path As String) As String
         If String.IsNullOrEmpty(path) Then Return Nothing
+        If Left(path, 1) = "/" Then Return path.Replace("\"c, "/"c)
         ' A relative path with folders gets a leading backslash so the next step treats it as
         ' relative to the schema folder.
         If path Like "*\*" And Not Left(path, 1) = "\" AndAlso Not path Like "*:\*" Then path = "\" & path
         If Left(path, 1) = "\" And Not Left(path, 2) = "\\" OrElse
             IO.Path.GetFileName(path) = path Then
             If Not Left(path, 1) = "\" Then path = "\" & path
-            path = IO.Path.GetDirectoryName(SchemaPath) & path
+            path = (IO.Path.GetDirectoryName(SchemaPath) & path).Replace("\"c, IO.Path.DirectorySeparatorChar)
         End If
         Return path
     End Function
@@ -283,6 +285,9 @@ Public Class FlatFileSchema
     End Function
 
     Public Sub LoadDefinition(ByVal filePath As String)
+        ' Made absolute, so that paths resolved against the schema folder do not depend on the
+        ' working folder.
+        filePath = IO.Path.GetFullPath(filePath)
         _xml_file_name = filePath
         Dim xmlDoc As New XmlDocument
         ' With no resolver, external DTDs and entities are not fetched while loading.

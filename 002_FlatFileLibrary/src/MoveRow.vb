@@ -96,7 +96,7 @@ Public Class MoveRow
             'select the filename
             Me._curr_path = CType(Me.Column, FileColumn).GetFullPath(Me._path)
             Dim _dir As String
-            _dir = Path.GetDirectoryName(Me._curr_path) & "\"
+            _dir = Path.GetDirectoryName(Me._curr_path) & Path.DirectorySeparatorChar
             If File.Exists(Me._curr_path) Then File.Delete(Me._curr_path)
             If Not Directory.Exists(_dir) Then
                 Directory.CreateDirectory(_dir)

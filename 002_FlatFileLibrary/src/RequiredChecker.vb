@@ -57,6 +57,7 @@ Public Class RequiredChecker
                 Return False
             End If
         End If
+        Return True
     End Function
 
     Public Overrides Function RunChecks(ByVal wait As System.Threading.AutoResetEvent) As Boolean

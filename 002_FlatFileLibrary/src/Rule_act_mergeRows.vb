@@ -411,7 +411,7 @@ Public Class MergeRows
         Me._master_records.Add(i_master_record)
     End Sub
 
-    Public ReadOnly Property MasterRecord(ByVal row As Integer) As DuplicateRecordsCollection
+    Default Public ReadOnly Property MasterRecord(ByVal row As Integer) As DuplicateRecordsCollection
         Get
             Dim _master_record As DuplicateRecordsCollection
             For Each _master_record In Me._master_records

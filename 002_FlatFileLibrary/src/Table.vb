@@ -225,7 +225,7 @@ Public MustInherit Class DataTable
     End Sub
     Public ReadOnly Property HasActions(ByVal rowNumber As Integer) As Boolean
         Get
-            If HasActions Then
+            If Me.HasActions Then
                 ' rowNumber must be below the number of registered rows, or the list index
                 ' throws.
                 If _row_actions(rowNumber) Is Nothing Then

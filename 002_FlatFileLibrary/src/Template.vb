@@ -37,7 +37,7 @@ Public Class Template
         End Set
     End Property
     Public Sub Load()
-        Me._template_doc.Load(Me._path)
+        Me._template_doc.Load(Me._owner.Schema.UnrootPath(Me._path))
         Me._loaded = True
     End Sub
     ''' <summary>
@@ -149,7 +149,7 @@ Public Class TemplateCollection
     ''' <summary>
     ''' Throws XmlException rather than returning Nothing when no template matches.
     ''' </summary>
-    ReadOnly Property Template(ByVal name As String) As Template
+    Default ReadOnly Property Template(ByVal name As String) As Template
         Get
             Dim item As Template
             For Each item In Me._templates

@@ -1,0 +1,5 @@
+Partial Public Class CustomQueryTemplate
+
+    Private _parent As QueryChecker
+
+End Class

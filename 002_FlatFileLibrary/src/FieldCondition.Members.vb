@@ -1,0 +1,5 @@
+Partial Public MustInherit Class FieldCondition
+
+    Private _owner As QueryChecker
+
+End Class
