@@ -282,6 +282,7 @@ Public Class CompareChecker
                 _cond.SecondValue = Nothing
             End If
         End If
+        CurrentValue = _cond.FirstValue
         Return _cond.Result()
     End Function
 

@@ -63,6 +63,18 @@ Public Class Workspace
         Return Lines("errors.txt")
     End Function
 
+    ''' <summary>
+    ''' Asserts the data errors log holds exactly these lines, in any order ("row|Alias.Column =
+    ''' value", with | for the tab).
+    ''' </summary>
+    Public Sub AssertErrors(ByVal ParamArray expected() As String)
+        Dim actual As String() = Errors()
+        Array.Sort(actual)
+        expected = expected.Select(Function(line) line.Replace("|", vbTab)).ToArray()
+        Array.Sort(expected)
+        Xunit.Assert.Equal(expected, actual)
+    End Sub
+
     Public Function ExecutionLog() As String
         Return File.ReadAllText(IO.Path.Combine(Folder, "execution.txt"))
     End Function
