@@ -429,6 +429,7 @@ Partial Public Class FileLink
             Throw New Xml.XmlException("Wrong definition of the relational link. Check file and column names.", ex)
 
         End Try
+        If _fk Is Nothing OrElse _pk Is Nothing Then Throw New Xml.XmlException("Wrong definition of the relational link. Check file and column names.")
         ' Only the exact text "False" turns case sensitivity off. A missing attribute or any other
         ' value leaves it on.
         _case_sensitive = Not (definitionNav.GetAttribute("CaseSensitive", "") = "False")

@@ -141,9 +141,9 @@ Partial Public Class ValueChecker
 
     Public Overrides Function Evaluate(ByVal row As Integer) As Boolean
         ' A rule read from XML inside a ChecksCollection that is not in a where clause has no
-        ' evaluator yet, so it defaults to the same-file check.
+        ' evaluator yet, so it is chosen by the table of the column it reads.
         If EvaluateRow Is Nothing Then
-            EvaluateRow = New CheckEvaluate(AddressOf EvaluateSameFile)
+            EvaluateRow = If(InSameTable, New CheckEvaluate(AddressOf EvaluateSameFile), New CheckEvaluate(AddressOf EvaluateOtherFile))
         End If
         Return EvaluateRow.Invoke(row)
     End Function
@@ -214,6 +214,7 @@ Partial Public Class ValueChecker
                 Else
                     link_value = _my_column(link_row)
                 End If
+                CurrentValue = link_value
                 _cond.FirstValue = _val_func(link_value)
 
             Catch ex As Exception

@@ -1,0 +1,53 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' Orders linked to a Products lookup file by ProductCode.
+''' </summary>
+Public Class LinkTests
+    Private Const Products As String = "<File Name=""Products.csv"" Alias=""Products"" Delimiter="","" HasHeader=""True"" Lookup=""True"" SaveTo=""products_out.csv""><Columns><Column Name=""Code""/><Column Name=""Price""/><Column Name=""MaxQty""/></Columns></File>"
+
+    Private Shared Function Orders(ByVal columns As String) As String
+        Return "<File Name=""Orders.csv"" Alias=""Orders"" Delimiter="","" HasHeader=""True"" SaveTo=""orders_out.csv""><Columns>" & columns & "</Columns></File>"
+    End Function
+
+    Private Shared Sub WriteData(ByVal work As Workspace)
+        work.Write("Orders.csv", "Id,ProductCode,Qty", "1,abc,2", "2,XYZ,1", "3,DEF,5", "4,,1")
+        work.Write("Products.csv", "Code,Price,MaxQty", "ABC,10,3", "DEF,0,4")
+    End Sub
+
+    <Fact>
+    Public Sub RulesReadColumnsOfTheLinkedFile()
+        Using work As New Workspace()
+            WriteData(work)
+            Assert.True(work.Validate(
+                Orders("<Column Name=""ProductCode""><Value Column=""Products.Price"" Condition=""&gt;"" Value=""0""/></Column>" &
+                       "<Column Name=""Qty""><Compare Column=""Products.MaxQty"" Condition=""&lt;=""/></Column>") & Products &
+                "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code""/>"))
+            ' "abc" does not match "ABC" here: the link is case-sensitive unless it says otherwise.
+            work.AssertErrors("4|Orders.ProductCode = 0", "2|Orders.Qty = 2", "3|Orders.Qty = 1", "4|Orders.Qty = 5", "5|Orders.Qty = 1")
+            Assert.False(File.Exists(Path.Combine(work.Folder, "products_out.csv")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EnforceReportsUnmatchedKeysInItsWhereAndAppliesItsAction()
+        Using work As New Workspace()
+            WriteData(work)
+            Assert.True(work.Validate(Orders("<Column Name=""Id""/><Column Name=""ProductCode""/>") & Products &
+                "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False"">" &
+                "<Enforce><Where><Value Column=""Id"" Condition=""!="" Value=""2""/></Where><Action><Delete/></Action></Enforce></Link>"))
+            work.AssertErrors("5|Orders.ProductCode = ")
+            Assert.Equal({"Id,ProductCode,Qty", "1,abc,2", "2,XYZ,1", "3,DEF,5"}, work.Lines("orders_out.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LinkToAColumnThatDoesNotExistIsASchemaError()
+        Using work As New Workspace()
+            WriteData(work)
+            Assert.Throws(Of Xml.XmlException)(Function() work.Validate(Orders("<Column Name=""ProductCode""/>") & Products &
+                "<Link DataFile=""Orders"" ForeignKey=""Nope"" Lookup=""Products"" PrimaryKey=""Code""/>"))
+        End Using
+    End Sub
+End Class
