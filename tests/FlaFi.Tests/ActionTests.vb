@@ -1,0 +1,82 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' Row actions and the valid-records output (SaveTo), validated through FlatFileSchema.
+''' </summary>
+Public Class ActionTests
+    Private Shared ReadOnly Data As String() = {"Id,Name,Qty,Group,Tag", "1,""Ann"",5,g1,a", "2,""Bob"",-1,g2,b", "3,""Cy"",0,g1,c"}
+
+    ''' <summary>
+    ''' Validates data.csv with the columns given, saving its valid rows to out\valid.csv.
+    ''' </summary>
+    Private Shared Function Validate(ByVal work As Workspace, ByVal columns As String) As Boolean
+        work.Write("data.csv", Data)
+        Return work.Validate("<File Name=""data.csv"" Alias=""D"" Delimiter="","" StringQualifier=""&quot;"" HasHeader=""True"" SaveTo=""out\valid.csv""><Columns><Column Name=""Id""/>" & columns & "</Columns></File>")
+    End Function
+
+    Private Shared Function QtyRule(ByVal action As String) As String
+        Return "<Column Name=""Qty""><Value Column=""Qty"" Condition=""&gt;"" Value=""0""><Action>" & action & "</Action></Value></Column>"
+    End Function
+
+    <Fact>
+    Public Sub WithoutActionsTheFileIsCopiedAsItIs()
+        Using work As New Workspace()
+            Assert.True(Validate(work, "<Column Name=""Qty""><Value Column=""Qty"" Condition=""&lt;"" Value=""100""/></Column>"))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(work.Folder, "data.csv")), File.ReadAllBytes(Path.Combine(work.Folder, "out", "valid.csv")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeleteDropsTheFailingRows()
+        Using work As New Workspace()
+            Assert.True(Validate(work, QtyRule("<Delete/>")))
+            Assert.Equal({Data(0), Data(1)}, work.Lines("out/valid.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MoveWritesTheFailingRowsToItsPathInstead()
+        Using work As New Workspace()
+            Assert.True(Validate(work, QtyRule("<Move Path=""moved\[ColumnName]_rejects.csv""/>")))
+            Assert.Equal({Data(0), Data(1)}, work.Lines("out/valid.csv"))
+            Assert.Equal({"""Id"",""Name"",""Qty"",""Group"",""Tag""", Data(2), Data(3)}, work.Lines("moved/Qty_rejects.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyWritesTheFailingRowsToItsPathAndKeepsThem()
+        Using work As New Workspace()
+            Assert.True(Validate(work, QtyRule("<Copy Path=""copied\rows.csv""/>")))
+            Assert.Equal(Data, work.Lines("out/valid.csv"))
+            Assert.Equal({"""Id"",""Name"",""Qty"",""Group"",""Tag""", Data(2), Data(3)}, work.Lines("copied/rows.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceWritesItsValueInPlaceOfTheFailingValue()
+        Using work As New Workspace()
+            Assert.True(Validate(work, QtyRule("<Replace Value=""0""/>")))
+            Assert.Equal({Data(0), Data(1), """2"",""Bob"",""0"",""g2"",""b""", """3"",""Cy"",""0"",""g1"",""c"""}, work.Lines("out/valid.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MergeKeepsTheMasterRowWithTheConcatenatedDuplicates()
+        Using work As New Workspace()
+            Assert.True(Validate(work, "<Column Name=""Tag""/><Column Name=""Group""><Unique><Action><Merge><Concatenate Column=""Tag"">" &
+                "<StartWith>(</StartWith><EndWith>)</EndWith><JoinWith>+</JoinWith><SourceColumn Name=""Tag""/></Concatenate></Merge></Action></Unique></Column>"))
+            Assert.Equal({Data(0), """1"",""Ann"",""5"",""g1"",""(a+c )""", Data(2)}, work.Lines("out/valid.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnExistingOutputFileIsLeftAsItWas()
+        Using work As New Workspace()
+            work.Write("out/valid.csv", "old")
+            Assert.True(Validate(work, QtyRule("<Delete/>")))
+            Assert.Equal({"old"}, work.Lines("out/valid.csv"))
+            Assert.Contains("File alredy exists", work.ExecutionLog())
+        End Using
+    End Sub
+End Class
