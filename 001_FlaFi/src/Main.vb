@@ -120,7 +120,7 @@ Module Main
         ' When silent, no handlers are attached, so the ticks do nothing.
         checking_timer.Enabled = True
         'Wait for validaton to complete.
-        Do Until _validation_complete
+        Do Until Volatile.Read(_validation_complete)
         Loop
         ' Set before the closing output so later ticks no longer start a key read.
         waiting_for_key = True
