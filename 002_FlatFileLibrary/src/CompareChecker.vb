@@ -99,10 +99,10 @@ Public Class CompareChecker
 #Region "Functions"
 
     ''' <summary>
-    ''' No per-run setup is needed; columns are resolved in InitiateMyColumns.
+    ''' Only the Where needs per-run setup; columns are resolved in InitiateMyColumns.
     ''' </summary>
     Public Overrides Function Initiate() As Boolean
-        Return True
+        Return Where Is Nothing OrElse Where.Initiate()
 
     End Function
 
@@ -242,10 +242,10 @@ Public Class CompareChecker
             at = Document.CreateAttribute("", "Column", "")
             ' A column from the same data source is written by bare name; otherwise it is prefixed
             ' with its table alias.
-            If _my_column.Datasource Is Column.Datasource Then
-                at.Value = Me.Column.Name
+            If _ref_column.Datasource Is Column.Datasource Then
+                at.Value = _ref_column.Name
             Else
-                at.Value = _my_column.Table.AliasName & "." & _my_column.Name
+                at.Value = _ref_column.Table.AliasName & "." & _ref_column.Name
             End If
             c.Attributes.Append(at)
         End If

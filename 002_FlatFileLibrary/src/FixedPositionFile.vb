@@ -109,7 +109,17 @@ Public Class FixedPositionFile
 
 
     Public Overrides Function GetNode() As Xml.XmlNode
-        Return MyBase.GetNode()
+        Dim node As Xml.XmlNode = MyBase.GetNode()
+        CustomGeneralFunctions.XmlNodeAppendAttribute(node, "Type", "Fixed")
+        ' The base writes one Column element per column, in column order.
+        Dim columnNodes As Xml.XmlNodeList = node.SelectNodes("Columns/*")
+        Dim index As Integer = 0
+        For Each col As FixedPositionFileColumn In Columns
+            CustomGeneralFunctions.XmlNodeAppendAttribute(columnNodes(index), "StartAt", CStr(col.StartAt))
+            CustomGeneralFunctions.XmlNodeAppendAttribute(columnNodes(index), "Length", CStr(col.Length))
+            index += 1
+        Next
+        Return node
     End Function
 
     Public Overrides ReadOnly Property FileType() As FileType

@@ -194,7 +194,7 @@ Partial Public Class UniqueChecker
         If Not Action Is Nothing AndAlso Not Action.Initiate() Then
             Return False
         End If
-        Return True
+        Return Where Is Nothing OrElse Where.Initiate()
     End Function
     Public Overridable ReadOnly Property UniqueColumns() As IEnumerable(Of DataColumn)
         Get

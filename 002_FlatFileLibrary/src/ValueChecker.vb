@@ -24,7 +24,7 @@ Partial Public Class ValueChecker
                 ds.AddColumnToLoad(MyColumn)
             Else
                 For Each load_column As DataColumn In ds.ColumnsToLoad
-                    If load_column Is MyColumn Then
+                    If load_column = MyColumn Then
                         _my_column = Nothing
                         _my_column = load_column
                         Exit For

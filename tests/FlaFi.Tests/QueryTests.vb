@@ -24,7 +24,7 @@ Public Class QueryTests
             "<File Name=""orders.csv"" Alias=""O"" Delimiter="","" HasHeader=""True""><Columns><Column Name=""Code"">" & rule & "</Column></Columns></File>")
     End Function
 
-    Private Shared Sub CreateDatabase(ByVal path As String)
+    Friend Shared Sub CreateDatabase(ByVal path As String)
         Using connection As New SqliteConnection("Data Source=" & path)
             connection.Open()
             Using command As SqliteCommand = connection.CreateCommand()

@@ -130,10 +130,12 @@ Public Class RuleTests
     <Fact>
     Public Sub WhereLimitsTheRowsARuleChecks()
         Using work As New Workspace()
-            work.Write("data.csv", "Kind,End", "a,1", "b,1")
+            work.Write("data.csv", "Kind,End,Lo,Id", "a,1,5,1", "b,1,5,1")
             Assert.True(work.Validate(Delimited(
-                "<Column Name=""End""><Value Column=""End"" Condition=""&gt;"" Value=""4""><Where><Value Column=""Kind"" Condition=""="" Value=""a""/></Where></Value></Column>")))
-            work.AssertErrors("2|D.End = 1")
+                "<Column Name=""End""><Value Column=""End"" Condition=""&gt;"" Value=""4""><Where><Value Column=""Kind"" Condition=""="" Value=""a""/></Where></Value>" &
+                "<Compare Column=""Lo"" Condition=""&gt;=""><Where><Value Column=""Kind"" Condition=""="" Value=""b""/></Where></Compare></Column>" &
+                "<Column Name=""Id""><Unique><Where><Value Column=""Kind"" Condition=""="" Value=""a""/></Where></Unique></Column>")))
+            work.AssertErrors("2|D.End = 1", "3|D.End = 1")
         End Using
     End Sub
 

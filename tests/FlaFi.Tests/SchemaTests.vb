@@ -1,0 +1,66 @@
+Imports System.IO
+Imports FlatFileLibrary
+Imports Xunit
+
+''' <summary>
+''' Writing a schema back to XML, and building a file definition from a sample file.
+''' </summary>
+Public Class SchemaTests
+
+    <Fact>
+    Public Sub SavedSchemaLoadsBackTheSameDefinition()
+        Using work As New Workspace()
+            work.Write("orders.csv", "Id,Code,Qty,Lo", "1,A1,2,1", "2,ZZ,1,5", "2,C3,,1")
+            work.Write("products.csv", "Code,MaxQty", "A1,3", "C3,0")
+            work.Write("fixed.txt", "001ab", "   cd")
+            QueryTests.CreateDatabase(Path.Combine(work.Folder, "ref.db"))
+            work.Write("templates.xml", "<Templates><Template Name=""ProductCheck""><Source><From>Products</From><WhereFields>",
+                       "<MapField Name=""Code"" Type=""VarChar""/><ValueField Name=""Kind"" Type=""VarChar"" Attribute=""Kind""/>",
+                       "</WhereFields></Source><Messages><Exists>Product must exist</Exists></Messages></Template></Templates>")
+            Dim original As String = work.WriteSchema(
+                "<Connection Name=""ref"" ConnectionString=""Data Source=" & Path.Combine(work.Folder, "ref.db") & """/>" &
+                "<Template Name=""tpl"" Path=""templates.xml""/>" &
+                "<File Name=""orders.csv"" Alias=""Orders"" Delimiter="","" HasHeader=""True"" SaveTo=""out\orders.csv""><Columns>" &
+                "<Column Name=""Id""><Unique/><Compare Column=""Lo"" Condition=""&gt;=""><Where><Value Column=""Qty"" Condition=""IS NOT NULL""/></Where><Action><Delete/></Action></Compare></Column>" &
+                "<Column Name=""Code"" Required=""True""><Query Connection=""ref"" Template=""tpl"" Exists=""True""><ProductCheck Kind=""tool""/></Query>" &
+                "<Query Connection=""ref"" RowCount=""1"" Condition=""&lt;=""><From>Products</From><WhereFields><MapField Name=""Code"" Type=""VarChar""/></WhereFields></Query></Column>" &
+                "<Column Name=""Qty""><Or><Required/><Length Column=""Qty"" Condition=""&lt;"" Value=""2""/></Or><Not><Compare Column=""Products.MaxQty"" Condition=""&gt;""/></Not></Column>" &
+                "<Column Name=""Lo""/></Columns></File>" &
+                "<File Name=""products.csv"" Alias=""Products"" Delimiter="","" HasHeader=""True"" Lookup=""True""><Columns><Column Name=""Code""/><Column Name=""MaxQty""/></Columns></File>" &
+                "<File Name=""fixed.txt"" Alias=""F"" Type=""Fixed""><Columns><Column Name=""Id"" StartAt=""1"" Length=""3""><And><Empty/><Value Column=""Id"" Condition=""LIKE"" Value=""0*""/></And></Column></Columns></File>" &
+                "<Link DataFile=""Orders"" ForeignKey=""Code"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False""><Enforce><Action><Delete/></Action></Enforce></Link>")
+            Dim first As New FlatFileSchema(original)
+            Assert.True(Workspace.Validate(first))
+            Dim expected As String() = work.Errors()
+            Directory.Delete(Path.Combine(work.Folder, "out"), True)
+
+            Dim saved As String = Path.Combine(work.Folder, "saved.xml")
+            Assert.True(first.Save(saved))
+            Dim second As New FlatFileSchema(saved)
+            Assert.True(second.Save(Path.Combine(work.Folder, "again.xml")))
+            Assert.Equal(File.ReadAllText(saved), File.ReadAllText(Path.Combine(work.Folder, "again.xml")))
+            Assert.True(Workspace.Validate(second))
+            Assert.Equal(expected, work.Errors())
+            Assert.NotEmpty(expected)
+            Assert.False(New FlatFileSchema().Save())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileFromASampleTakesItsColumnsFromTheHeader()
+        Using work As New Workspace()
+            Dim schema As New FlatFileSchema()
+            Dim sample As FlatFile = FlatFile.Create(work.Write("sample.csv", "Id,Name,Qty", "1,a,2"), "S", ",", """", FileType.Delimited, schema, True)
+            Assert.Equal({"Id", "Name", "Qty"}, sample.Columns.Select(Function(c) c.Name))
+            schema.AddFile(sample)
+            Assert.True(schema.Save(Path.Combine(work.Folder, "new.xml")))
+            Dim reloaded As New FlatFileSchema(Path.Combine(work.Folder, "new.xml"))
+            Assert.Equal(3, reloaded("S").Columns.Count)
+
+            Dim empty As FileFormatException = Assert.Throws(Of FileFormatException)(Function() FlatFile.Create(work.Write("empty.csv", "Id,,Qty"), "E", ",", """", FileType.Delimited, schema, True))
+            Assert.StartsWith("Header of the column(2) in the sample file [E] is empty.", empty.Message)
+            Dim repeated As FileFormatException = Assert.Throws(Of FileFormatException)(Function() FlatFile.Create(work.Write("dup.csv", "Id,Name,id"), "R", ",", """", FileType.Delimited, schema, True))
+            Assert.StartsWith("Column name [id] is duplicated in the file [R].", repeated.Message)
+        End Using
+    End Sub
+End Class
