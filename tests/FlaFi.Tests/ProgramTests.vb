@@ -77,7 +77,7 @@ Public Class ProgramTests
         Using work As New Workspace()
             Using data As New StreamWriter(Path.Combine(work.Folder, "orders.csv"))
                 data.WriteLine("Id,Qty")
-                For row As Integer = 1 To 1000000
+                For row As Integer = 1 To 2000000
                     data.WriteLine(row & ",1")
                 Next
             End Using
