@@ -103,7 +103,7 @@ Public Class Workspace
     Public Function RunInTerminal(ByRef screen As String, ByVal keys As (WaitFor As String, Key As String)(), ByVal ParamArray args() As String) As Integer
         Dim session As String = IO.Path.GetFileName(Folder)
         Dim exitFile As String = IO.Path.Combine(Folder, "exit-code")
-        Tmux("new-session", "-d", "-s", session, "-x", "200", "-y", "50",
+        Tmux("new-session", "-d", "-s", session, "-c", Folder, "-x", "200", "-y", "50",
              "dotnet " & Program & " " & String.Join(" ", args) & "; echo $? > " & exitFile)
         Try
             Dim waited As Stopwatch = Stopwatch.StartNew()
