@@ -59,10 +59,11 @@ Public Shared Function Create(ByVal benchmark As String, ByVal condition As Enum
                 oCondition = New StringCondition(benchmark)
             Case EnumBenchmarkType.DateType
                 ' The format index is kept so that later first values are parsed with the same
-                ' date pattern.
-                oCondition = New DateCondition(Date.ParseExact(benchmark, ConditionDateFormat.DateFormats(IsDateFormat(benchmark)), CultureInfo.InvariantCulture), IsDateFormat(benchmark))
+                ' date pattern, and the same style, so that both compare in any time zone.
+                oCondition = New DateCondition(Date.ParseExact(benchmark, ConditionDateFormat.DateFormats(IsDateFormat(benchmark)), CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal), IsDateFormat(benchmark))
             Case EnumBenchmarkType.DateArray
-                oCondition = New DateCondition(benchmark, IsDateFormat(benchmark))
+                ' The list's parts carry the format, so the first part's is taken.
+                oCondition = New DateCondition(benchmark, IsDateFormat(Strings.Split(benchmark, ",")(0)))
             Case EnumBenchmarkType.Numeric
                 ' A numeric benchmark is converted to Integer, so a fraction is rounded, e.g.
                 ' "3.7" becomes 4.
@@ -763,14 +764,20 @@ Public Class DateCondition : Inherits Condition
     ''' </summary>
     Public Sub New(ByVal value As String, ByVal format As String, ByVal operatorValue As EnumOperator)
         ' A custom format takes precedence over the format index for both parsing and display. A
-        ' benchmark that does not fit throws.
-        SetSecondValue(Date.ParseExact(value, format, System.Globalization.CultureInfo.InvariantCulture))
+        ' benchmark that does not fit throws. IN and BETWEEN take a list of dates.
+        Select Case operatorValue
+            Case EnumOperator.IsIn, EnumOperator.IsBetween
+                SetSecondValue(CDateArray(value, format, ","))
+            Case Else
+                SetSecondValue(Date.ParseExact(value, format, System.Globalization.CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal))
+        End Select
         _format = format
         ConditionOperator = operatorValue
     End Sub
 
     Protected Sub SetSecondValue(ByVal value As Date)
         val2 = value
+        BenchmarkType = EnumBenchmarkType.DateType
     End Sub
     Protected Sub SetSecondValue(ByVal value As Date())
         val2_arr = value

@@ -97,7 +97,8 @@ Partial Public Class ValueChecker
 
     ''' <summary>
     ''' Only a top-level rule passes Column.AllowBlankValues to the condition. When MyColumn has a
-    ''' format, comparisons use DateCondition with that format. Regex and Like remain text matches.
+    ''' format, comparisons use DateCondition with that format. Regex and Like remain text matches,
+    ''' and IS NULL and IS NOT NULL check blanks as on any column.
     ''' </summary>
     Public Overrides Function Initiate() As Boolean
         If String.IsNullOrEmpty(MyColumn.Format) Then
@@ -108,7 +109,7 @@ Partial Public Class ValueChecker
             End If
         Else
             Dim t As EnumOperator = Condition.GetOperatorType(OperatorString, Value)
-            If t = EnumOperator.RegularExpression OrElse t = EnumOperator.IsLike Then
+            If t = EnumOperator.RegularExpression OrElse t = EnumOperator.IsLike OrElse t = EnumOperator.IsNull OrElse t = EnumOperator.IsNotNull Then
                 _cond = Condition.Create(EvaluatedValue, OperatorString, Column.AllowBlankValues)
             Else
                 _cond = New DateCondition(EvaluatedValue, MyColumn.Format, Condition.GetOperatorType(OperatorString, Value))
