@@ -122,6 +122,8 @@ Public Class DataColumn
         ' order.
         Dim node As XmlNode = Document.CreateNode(XmlNodeType.Element, "mstns", "Column", "")
         XmlNodeAppendAttribute(node, "Name", Name)
+        ' Without a header a column is found by its Index.
+        If IndexInFile >= 0 AndAlso Not Datasource.HasHeader Then XmlNodeAppendAttribute(node, "Index", CStr(IndexInFile))
         If Not String.IsNullOrEmpty(Format) Then XmlNodeAppendAttribute(node, "Format", Format)
         If Not String.IsNullOrEmpty(_comment) Then
             Dim nodecomment As XmlNode = Document.CreateNode(XmlNodeType.Element, "", "Comment", "")

@@ -547,10 +547,16 @@ Partial Public Class FileLink
         linkNode.Attributes.Append(attr)
 
         ' The Enforce element is written even without an action, so reading it back sets Enforce
-        ' again.
+        ' again. Its Where comes before its Action.
         If Enforce Then
             enforceNode = Document.CreateElement("Enforce")
-
+            If Not ChecksCollection.IsNullOrEmpty(_where) Then
+                Dim whereNode As Xml.XmlNode = Document.CreateElement("Where")
+                For Each check As GeneralChecker In _where
+                    whereNode.AppendChild(check.GetNode)
+                Next
+                enforceNode.AppendChild(whereNode)
+            End If
 
             If _action IsNot Nothing Then
                 enforceNode.AppendChild(_action.GetNode(Document))

@@ -362,8 +362,9 @@ Partial Public Class ValueChecker
         End Select
 
         Dim node As XmlElement = Document.CreateElement("", element_name, "")
-        ' Only nested rules write Column; a top-level rule's column comes from its owner.
-        If Not String.IsNullOrEmpty(_my_column.Name) AndAlso Not Parent.Parent Is Nothing Then
+        ' Column is written for every rule, since the reader needs it (or Index) on each. MyColumn
+        ' makes the column of a rule not yet initiated, such as one in a link's Where.
+        If Not String.IsNullOrEmpty(MyColumn.Name) Then
             Dim column_attr As XmlAttribute = Document.CreateAttribute("", "Column", "")
             If InSameTable Then
                 column_attr.Value = _my_column.Name

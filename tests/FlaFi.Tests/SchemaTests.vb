@@ -13,6 +13,7 @@ Public Class SchemaTests
             work.Write("orders.csv", "Id,Code,Qty,Lo", "1,A1,2,1", "2,ZZ,1,5", "2,C3,,1")
             work.Write("products.csv", "Code,MaxQty", "A1,3", "C3,0")
             work.Write("fixed.txt", "001ab", "   cd")
+            work.Write("plain.txt", "A|10", "B|30")
             QueryTests.CreateDatabase(Path.Combine(work.Folder, "ref.db"))
             work.Write("templates.xml", "<Templates><Template Name=""ProductCheck""><Source><From>Products</From><WhereFields>",
                        "<MapField Name=""Code"" Type=""VarChar""/><ValueField Name=""Kind"" Type=""VarChar"" Attribute=""Kind""/>",
@@ -28,19 +29,23 @@ Public Class SchemaTests
                 "<Column Name=""Lo""/></Columns></File>" &
                 "<File Name=""products.csv"" Alias=""Products"" Delimiter="","" HasHeader=""True"" Lookup=""True""><Columns><Column Name=""Code""/><Column Name=""MaxQty""/></Columns></File>" &
                 "<File Name=""fixed.txt"" Alias=""F"" Type=""Fixed""><Columns><Column Name=""Id"" StartAt=""1"" Length=""3""><And><Empty/><Value Column=""Id"" Condition=""LIKE"" Value=""0*""/></And></Column></Columns></File>" &
-                "<Link DataFile=""Orders"" ForeignKey=""Code"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False""><Enforce><Action><Delete/></Action></Enforce></Link>")
+                "<File Name=""plain.txt"" Alias=""P"" Delimiter=""|""><Columns><Column Name=""Num"" Index=""1""><Value Column=""Num"" Condition=""&gt;"" Value=""20""/></Column></Columns></File>" &
+                "<Link DataFile=""Orders"" ForeignKey=""Code"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False""><Enforce><Where><Value Column=""Id"" Condition=""!="" Value=""2""/></Where><Action><Delete/></Action></Enforce></Link>")
+            ' Saved before the run, while the link's Where is not yet initiated.
             Dim first As New FlatFileSchema(original)
-            Assert.True(Workspace.Validate(first))
-            Dim expected As String() = work.Errors()
-            Directory.Delete(Path.Combine(work.Folder, "out"), True)
-
             Dim saved As String = Path.Combine(work.Folder, "saved.xml")
             Assert.True(first.Save(saved))
+            Assert.True(Workspace.Validate(first))
+            Dim expected As String() = work.Errors()
+            Dim valid As String() = work.Lines("out/orders.csv")
+            Directory.Delete(Path.Combine(work.Folder, "out"), True)
+
             Dim second As New FlatFileSchema(saved)
             Assert.True(second.Save(Path.Combine(work.Folder, "again.xml")))
             Assert.Equal(File.ReadAllText(saved), File.ReadAllText(Path.Combine(work.Folder, "again.xml")))
             Assert.True(Workspace.Validate(second))
             Assert.Equal(expected, work.Errors())
+            Assert.Equal(valid, work.Lines("out/orders.csv"))
             Assert.NotEmpty(expected)
             Assert.False(New FlatFileSchema().Save())
         End Using
