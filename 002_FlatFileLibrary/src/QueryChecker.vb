@@ -10,6 +10,8 @@ Partial Public MustInherit Class QueryChecker
     Private _template As Template
     Private _table As String
     Private _cmd As OleDbCommand
+    ' The parameters that the mapped fields added, which take the row's value.
+    Private _mapped_parameters As List(Of OleDbParameter)
     Private _query_template As CustomQueryTemplate
 
 #Region "Constructors"
@@ -121,6 +123,7 @@ Partial Public MustInherit Class QueryChecker
     Private Function InitiateCommand() As Boolean
 
         _cmd = New OleDbCommand
+        _mapped_parameters = New List(Of OleDbParameter)
 
         'Preparing the command
         Dim cmd As String, c As FieldCondition, start As Boolean
@@ -140,6 +143,8 @@ Partial Public MustInherit Class QueryChecker
 
                     cmd &= .ConditionText
                     .AddParameters(CType(Me._cmd, OleDbCommand))
+                    ' A mapped field adds one parameter, the last so far; the others add any number.
+                    If .Type = FieldConditionType.Mapping Then _mapped_parameters.Add(_cmd.Parameters.Cast(Of OleDbParameter).Last())
                 End With
             Next
 
@@ -155,15 +160,13 @@ Partial Public MustInherit Class QueryChecker
     End Function
 
     Public Overrides Function Evaluate(ByVal row As Integer) As Boolean
-        Dim today As String = "SYSDATE", i As Integer = 0
+        Dim today As String = "SYSDATE"
         CurrentValue = Column(row)
 
-        For Each param As OleDbParameter In _cmd.Parameters
-            If _fields(i).Type = FieldConditionType.Mapping Then
-                If String.IsNullOrEmpty(CurrentValue) AndAlso Column.AllowBlankValues Then Return False
-                param.Value = CurrentValue
-            End If
-            i += 1
+        For Each param As OleDbParameter In _mapped_parameters
+            ' A blank passes where the column allows blanks, as in every other rule.
+            If String.IsNullOrEmpty(CurrentValue) AndAlso Column.AllowBlankValues Then Return True
+            param.Value = CurrentValue
         Next
 
         Return CommandResult 'Get result

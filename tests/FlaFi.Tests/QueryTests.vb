@@ -9,10 +9,11 @@ Public Class QueryTests
 
     ''' <summary>
     ''' Writes orders.csv, ref.db (Products and a one-row DUAL) and a schema whose Code column holds
-    ''' the rule given; validates it.
+    ''' the rule given; validates it. The blank code of row 6 passes every query, as the column
+    ''' allows blanks.
     ''' </summary>
     Private Shared Function Validate(ByVal work As Workspace, ByVal rule As String, Optional ByVal database As String = "ref.db") As Boolean
-        work.Write("orders.csv", "Id,Code", "1,A1", "2,ZZ", "3,C3", "4,B2")
+        work.Write("orders.csv", "Id,Code", "1,A1", "2,ZZ", "3,C3", "4,B2", "5,")
         If Not File.Exists(Path.Combine(work.Folder, "ref.db")) Then CreateDatabase(Path.Combine(work.Folder, "ref.db"))
         work.Write("templates.xml", "<Templates><Template Name=""ProductCheck""><Source><From>Products</From><WhereFields>",
                    "<MapField Name=""Code"" Type=""VarChar""/><ValueField Name=""Kind"" Type=""VarChar"" Attribute=""Kind"" Condition=""=""/>",
@@ -52,6 +53,16 @@ Public Class QueryTests
         Using work As New Workspace()
             Assert.True(Validate(work, "<Query Connection=""ref"" RowCount=""1"" Condition=""=""><From>Products</From><WhereFields>" &
                 "<ValueField Name=""Active"" Type=""Integer"" Condition=""="" Value=""1""/><MapField Name=""Code"" Type=""VarChar""/></WhereFields></Query>"))
+            work.AssertErrors("3|O.Code = ZZ", "4|O.Code = C3", "5|O.Code = B2")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheRowsValueGoesToTheMapFieldWhateverTheValueFieldsBind()
+        Using work As New Workspace()
+            Assert.True(Validate(work, "<Query Connection=""ref"" Exists=""True""><From>Products</From><WhereFields>" &
+                "<ValueField Name=""Active"" Type=""Integer"" Condition=""BETWEEN"" Value=""1,2""/><MapField Name=""Code"" Type=""VarChar""/>" &
+                "<ValueField Name=""Kind"" Type=""VarChar"" Condition=""IN"" Value=""tool,gear""/></WhereFields></Query>"))
             work.AssertErrors("3|O.Code = ZZ", "4|O.Code = C3", "5|O.Code = B2")
         End Using
     End Sub
