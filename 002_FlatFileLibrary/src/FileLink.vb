@@ -203,7 +203,7 @@ Partial Public Class FileLink
 
 
         ' Example: foreign keys "A", "", "B" against primary keys "B", "A" give _index =
-        ' [[0,1],[2,0]]. The row with the empty key gets no entry.
+        ' [[0,1],[1],[2,0]]. The row with the empty key gets an entry without a match.
         Dim pKey, fKey As String
         Dim errored As Boolean = False
         Dim row, lookupIndex As Integer
@@ -213,11 +213,9 @@ Partial Public Class FileLink
             errored = False
             Dim values As List(Of Integer) = New List(Of Integer)
 
-            ' The row number is stored because entries skip rows and the entry position can differ
-            ' from the row.
+            ' The row number is stored as the entry's first item; every row has its entry.
             values.Add(row) 'we add the row, which is the first element of the list
-            ' An empty foreign key adds no entry and counts as unmatched, so it is reported when
-            ' Enforce is set.
+            ' An empty foreign key's entry has no match, so it is reported when Enforce is set.
             If Len(fKey) > 0 Then
                 lookupIndex = 0
                 For Each pKey In pk
@@ -232,9 +230,8 @@ Partial Public Class FileLink
                     End If
                     lookupIndex += 1
                 Next
-
-                _index.Add(values)
             End If
+            _index.Add(values)
 
 
             ' An error is recorded only when Enforce is set and there is either no Where clause or
@@ -266,9 +263,8 @@ Partial Public Class FileLink
     ''' <returns>The row at the lookup file</returns>
     ''' <remarks></remarks>
     Public Function LookupRow(ByVal row As Integer) As Integer
-        ' Returns -1 when there is no index, the row is past the last entry, the entry belongs to
-        ' another row, or there was no match. With the example index, LookupRow(0) = 1 and
-        ' LookupRow(1) = -1.
+        ' Returns -1 when there is no index, the row is past the last entry, or there was no
+        ' match. With the example index, LookupRow(0) = 1 and LookupRow(1) = -1.
         If _index Is Nothing OrElse _index.Count = 0 Then
             Return -1
         End If
@@ -276,7 +272,6 @@ Partial Public Class FileLink
             Return -1
         End If
 
-        ' An entry matches the row only when no earlier row had an empty foreign key.
         If _index.Item(row).Item(0) = row Then
             If _index.Item(row).Count > 1 Then
                 Return _index.Item(row).Item(1)
@@ -621,7 +616,6 @@ Partial Public Class FileLink
         Dim i As Integer = 0
         Dim errors As Integer = 0
         Dim currentAction As RowAction
-        ' The loop runs over index entries, so rows without an entry are not visited.
         For i = 0 To Me._index.Count - 1
             currentAction = Nothing
             If Evaluate(i) = False Then

@@ -347,9 +347,8 @@ Imports System.ComponentModel.TypeDescriptor
                 Dim column As DataColumn
                 Dim header As String = streamReader.ReadLine
                 SetHeader(SplitLine(header))
-                Dim columnName As String
-                For Each columnName In MyBase.Header
-                    columnName = Trim(columnName)
+                For index As Integer = 0 To MyBase.Header.Count - 1
+                    MyBase.Header(index) = Trim(MyBase.Header(index))
                 Next
                 If Not Header Is Nothing Then
                     For Each column In ColumnsToLoad

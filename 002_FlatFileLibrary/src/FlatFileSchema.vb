@@ -571,7 +571,10 @@ Public Class FlatFileSchema
             'all mandator files passed or does not exist
 
             'save all logged errors
-            SaveLog(GetFullPath(_error_log_path))
+            If Not SaveLog(GetFullPath(_error_log_path)) Then
+                success = False
+                Exit Sub
+            End If
             ' Set only after all files pass and the data errors log is written.
             _exec_end = Now
 

@@ -137,14 +137,14 @@ Public Class MergeProcessor
     ''' <summary>
     ''' Example: StartWith "[", JoinWith ",", source values A, B, C and EndWith "]" give "[A,B,C ]".
     ''' The join goes only between values, never right after StartWith. A space always goes before
-    ''' the EndWith value.
+    ''' the EndWith value. Without StartWith and EndWith the joined values stand alone.
     ''' </summary>
     Private Function Concatenate(ByVal master As DuplicateRecordsCollection) As String
         Dim _is_started As Boolean
         Dim _original_value As String = ""
         ' StartWith and EndWith are read from the master row only. A column-based StartWith
         ' therefore takes the master's value.
-        If Not String.IsNullOrEmpty(Me.StartWith(master.MasterRow)) Then
+        If Me._start_with IsNot Nothing AndAlso Not String.IsNullOrEmpty(Me.StartWith(master.MasterRow)) Then
             _original_value = Me.StartWith(master.MasterRow)
         End If
         _is_started = True
@@ -158,7 +158,7 @@ Public Class MergeProcessor
             End If
             _original_value &= Me._source_column(row)
         Next
-        _original_value &= " " & Me._end_with.Value(master.MasterRow)
+        If Me._end_with IsNot Nothing Then _original_value &= " " & Me._end_with.Value(master.MasterRow)
 
         Return _original_value
     End Function
@@ -229,8 +229,8 @@ Public Class MergeProcessor
     ''' </summary>
     Public Function Initiate() As Boolean
         Me._column.Initiate()
-        Me._start_with.Initiate()
-        Me._end_with.Initiate()
+        If Me._start_with IsNot Nothing Then Me._start_with.Initiate()
+        If Me._end_with IsNot Nothing Then Me._end_with.Initiate()
         Me._source_column.Initiate()
         Return True
     End Function

@@ -64,9 +64,10 @@ Public Class ActionTests
     <Fact>
     Public Sub MergeKeepsTheMasterRowWithTheConcatenatedDuplicates()
         Using work As New Workspace()
-            Assert.True(Validate(work, "<Column Name=""Tag""/><Column Name=""Group""><Unique><Action><Merge><Concatenate Column=""Tag"">" &
-                "<StartWith>(</StartWith><EndWith>)</EndWith><JoinWith>+</JoinWith><SourceColumn Name=""Tag""/></Concatenate></Merge></Action></Unique></Column>"))
-            Assert.Equal({Data(0), """1"",""Ann"",""5"",""g1"",""(a+c )""", Data(2)}, work.Lines("out/valid.csv"))
+            Assert.True(Validate(work, "<Column Name=""Tag""/><Column Name=""Name""/><Column Name=""Group""><Unique><Action><Merge><Concatenate Column=""Tag"">" &
+                "<StartWith>(</StartWith><EndWith>)</EndWith><JoinWith>+</JoinWith><SourceColumn Name=""Tag""/></Concatenate>" &
+                "<Concatenate Column=""Name""><SourceColumn Name=""Name""/><JoinWith>/</JoinWith></Concatenate></Merge></Action></Unique></Column>"))
+            Assert.Equal({Data(0), """1"",""Ann/Cy"",""5"",""g1"",""(a+c )""", Data(2)}, work.Lines("out/valid.csv"))
         End Using
     End Sub
 

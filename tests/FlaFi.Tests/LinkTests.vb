@@ -12,7 +12,7 @@ Public Class LinkTests
     End Function
 
     Private Shared Sub WriteData(ByVal work As Workspace)
-        work.Write("Orders.csv", "Id,ProductCode,Qty", "1,abc,2", "2,XYZ,1", "3,DEF,5", "4,,1")
+        work.Write("Orders.csv", "Id,ProductCode,Qty", "1,abc,2", "2,,1", "3,DEF,5", "4,XYZ,1")
         work.Write("Products.csv", "Code,Price,MaxQty", "ABC,10,3", "DEF,0,4")
     End Sub
 
@@ -25,6 +25,7 @@ Public Class LinkTests
                        "<Column Name=""Qty""><Compare Column=""Products.MaxQty"" Condition=""&lt;=""/></Column>") & Products &
                 "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code""/>"))
             ' "abc" does not match "ABC" here: the link is case-sensitive unless it says otherwise.
+            ' DEF's price is read though an empty key comes before it.
             work.AssertErrors("4|Orders.ProductCode = 0", "2|Orders.Qty = 2", "3|Orders.Qty = 1", "4|Orders.Qty = 5", "5|Orders.Qty = 1")
             Assert.False(File.Exists(Path.Combine(work.Folder, "products_out.csv")))
         End Using
@@ -37,8 +38,8 @@ Public Class LinkTests
             Assert.True(work.Validate(Orders("<Column Name=""Id""/><Column Name=""ProductCode""/>") & Products &
                 "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False"">" &
                 "<Enforce><Where><Value Column=""Id"" Condition=""!="" Value=""2""/></Where><Action><Delete/></Action></Enforce></Link>"))
-            work.AssertErrors("5|Orders.ProductCode = ")
-            Assert.Equal({"Id,ProductCode,Qty", "1,abc,2", "2,XYZ,1", "3,DEF,5"}, work.Lines("orders_out.csv"))
+            work.AssertErrors("5|Orders.ProductCode = XYZ")
+            Assert.Equal({"Id,ProductCode,Qty", "1,abc,2", "2,,1", "3,DEF,5"}, work.Lines("orders_out.csv"))
         End Using
     End Sub
 

@@ -45,6 +45,11 @@ Public Class ProgramTests
             work.Write("orders.csv", "Id,Qty", "1")
             Assert.Equal(2, work.Run(output, "-silent", "schema.xml"))
             Assert.Contains("Column index is out of range: Orders.Qty. Row 2 of the file orders.csv has wrong format.", work.ExecutionLog())
+            work.Write("orders.csv", "Id,Qty", "1,0")
+            work.Write("logs", "a file where the log's folder should be")
+            work.Write("schema.xml", Workspace.Header & "<Files ErrorLog=""logs\errors.txt"" ExecutionLog=""execution.txt"">" & Orders & "</Files>")
+            Assert.Equal(2, work.Run(output, "-silent", "schema.xml"))
+            Assert.Contains("Failed to create directory", work.ExecutionLog())
         End Using
     End Sub
 

@@ -11,9 +11,9 @@ Public Class RuleTests
     End Function
 
     <Fact>
-    Public Sub DelimitedFileFindsColumnsByNameAndKeepsQuotedDelimiters()
+    Public Sub DelimitedFileFindsColumnsByTrimmedNameAndKeepsQuotedDelimiters()
         Using work As New Workspace()
-            work.Write("data.csv", "Id,Name", "1,""Smith, John""", "2,Bob")
+            work.Write("data.csv", "Id, Name", "1,""Smith, John""", "2,Bob")
             Assert.True(work.Validate(Delimited("<Column Name=""Name""><Value Column=""Name"" Condition=""!="" Value=""Bob""/></Column>")))
             work.AssertErrors("3|D.Name = Bob")
         End Using
