@@ -1,9 +1,11 @@
 Imports System.IO
+Imports System.Threading
 Imports FlatFileLibrary
 Imports Xunit
 
 ''' <summary>
-''' Writing a schema back to XML, and building a file definition from a sample file.
+''' Writing a schema back to XML, building a file definition from a sample file, and checking a
+''' definition as a Windows Forms host does.
 ''' </summary>
 Public Class SchemaTests
 
@@ -68,4 +70,61 @@ Public Class SchemaTests
             Assert.StartsWith("Column name [id] is duplicated in the file [R].", repeated.Message)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Runs the example host (002_FlatFileLibrary/example, built for .NET Framework) under Mono in a
+    ''' virtual display, and presses Enter on each message box, as a user closes it.
+    ''' </summary>
+    <Fact>
+    Public Sub DefinitionCheckShowsEachWarningInAMessageBoxThenGivesFalse()
+        Using work As New Workspace()
+            Dim definition As String = work.Write("unchecked.xml", "<?xml version=""1.0""?>", "<Files><File Name=""a.csv""/></Files>")
+            ' Xvfb picks a free display and writes its number.
+            Dim xvfb As New ProcessStartInfo("Xvfb", {"-displayfd", "1", "-nolisten", "tcp", "-screen", "0", "1024x768x24"})
+            xvfb.RedirectStandardOutput = True
+            Using display As Process = Process.Start(xvfb)
+                Try
+                    Dim screen As String = ":" & display.StandardOutput.ReadLine()
+                    Dim start As New ProcessStartInfo("mono", {DefinitionCheck, definition})
+                    start.Environment("DISPLAY") = screen
+                    start.RedirectStandardOutput = True
+                    Using check As Process = Process.Start(start)
+                        Dim output As Task(Of String) = check.StandardOutput.ReadToEndAsync()
+                        Dim boxes As New HashSet(Of String)
+                        Dim waited As Stopwatch = Stopwatch.StartNew()
+                        Do Until check.HasExited
+                            If waited.Elapsed > TimeSpan.FromSeconds(60) Then Throw New TimeoutException("The example did not end.")
+                            ' A message box is the only top-level window.
+                            Dim box As String = Xdotool(screen, "search", "--onlyvisible", "--maxdepth", "1", "--name", ".").Split(vbLf)(0)
+                            If box <> "" Then
+                                boxes.Add(box)
+                                Xdotool(screen, "windowfocus", "--sync", box, "key", "Return")
+                            End If
+                            Thread.Sleep(200)
+                        Loop
+                        Assert.NotEmpty(boxes)
+                        Assert.Equal("False", output.Result.Trim())
+                    End Using
+                Finally
+                    display.Kill()
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The example as the solution builds it, in the configuration of these tests.
+    ''' </summary>
+    Private Shared ReadOnly Property DefinitionCheck() As String
+        Get
+            Dim configuration As String = New DirectoryInfo(AppContext.BaseDirectory).Parent.Name
+            Return Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "..", "002_FlatFileLibrary", "example", "bin", configuration, "net48", "DefinitionCheck.exe"))
+        End Get
+    End Property
+
+    Private Shared Function Xdotool(ByVal screen As String, ByVal ParamArray args() As String) As String
+        Dim start As New ProcessStartInfo("xdotool", args)
+        start.Environment("DISPLAY") = screen
+        Return Workspace.Output(start)
+    End Function
 End Class

@@ -132,11 +132,18 @@ Public Class Workspace
     Private Function Tmux(ByVal ParamArray args() As String) As String
         Dim start As New ProcessStartInfo("tmux", args)
         start.WorkingDirectory = Folder
+        Return Output(start)
+    End Function
+
+    ''' <summary>
+    ''' Runs a helper program to its end and gives what it printed.
+    ''' </summary>
+    Public Shared Function Output(ByVal start As ProcessStartInfo) As String
         start.RedirectStandardOutput = True
         Using process As Process = Process.Start(start)
-            Dim output As String = process.StandardOutput.ReadToEnd()
+            Dim text As String = process.StandardOutput.ReadToEnd()
             process.WaitForExit()
-            Return output
+            Return text
         End Using
     End Function
 
