@@ -914,6 +914,8 @@ Public Class DateCondition : Inherits Condition
     End Function
 
     Protected Overrides Function EvaluateIN() As Boolean
+        ' A list of one date is read as a single date, and IN reduces to equality with it.
+        If val2_arr Is Nothing Then Return EvaluateEquals()
         Dim i As Integer
         For i = 0 To val2_arr.Length - 1
             If Date.Compare(val1, val2_arr(i)) = 0 Then Exit For

@@ -81,20 +81,21 @@ Public Class RuleTests
         TimeZoneInfo.ClearCachedData()
         Try
             Using work As New Workspace()
-                work.Write("data.csv", "Day,Iso,Eq,In,Ne,Bt,Nul",
-                           "30/12/2020,2020-12-30,29/02/2024,31/01/2024,2024-02-29,2024-02-29,",
-                           "01/01/2021,2019-06-15,28/02/2024,01/02/2024,2024-03-01,2024-03-01,2024-01-31",
-                           "15/06/2019,2022-02-30,01/03/2024,29/02/2024,2024-02-28,2024-01-31,")
+                work.Write("data.csv", "Day,Iso,Eq,In,One,Ne,Bt,Nul",
+                           "30/12/2020,2020-12-30,29/02/2024,31/01/2024,29/02/2024,2024-02-29,2024-02-29,",
+                           "01/01/2021,2019-06-15,28/02/2024,01/02/2024,01/03/2024,2024-03-01,2024-03-01,2024-01-31",
+                           "15/06/2019,2022-02-30,01/03/2024,29/02/2024,29/02/2024,2024-02-28,2024-01-31,")
                 Assert.True(work.Validate(Delimited(
                     "<Column Name=""Day""><Value Column=""Day"" Condition=""&lt;"" Value=""31/12/2020""/></Column>" &
                     "<Column Name=""Iso"" Format=""yyyy-MM-dd""><Value Column=""Iso"" Condition=""&gt;="" Value=""2020-01-01""/></Column>" &
                     "<Column Name=""Eq""><Value Column=""Eq"" Condition=""="" Value=""29/02/2024""/></Column>" &
                     "<Column Name=""In""><Value Column=""In"" Condition=""IN"" Value=""31/01/2024,29/02/2024""/></Column>" &
+                    "<Column Name=""One""><Value Column=""One"" Condition=""IN"" Value=""29/02/2024""/></Column>" &
                     "<Column Name=""Ne"" Format=""yyyy-MM-dd""><Value Column=""Ne"" Condition=""!="" Value=""2024-02-29""/></Column>" &
                     "<Column Name=""Bt"" Format=""yyyy-MM-dd""><Value Column=""Bt"" Condition=""BETWEEN"" Value=""2024-01-31,2024-03-01""/></Column>" &
                     "<Column Name=""Nul"" Format=""yyyy-MM-dd""><Value Column=""Nul"" Condition=""IS NULL""/></Column>")))
                 work.AssertErrors("3|D.Day = 01/01/2021", "3|D.Iso = 2019-06-15", "4|D.Iso = 2022-02-30",
-                                  "3|D.Eq = 28/02/2024", "4|D.Eq = 01/03/2024", "3|D.In = 01/02/2024", "2|D.Ne = 2024-02-29",
+                                  "3|D.Eq = 28/02/2024", "4|D.Eq = 01/03/2024", "3|D.In = 01/02/2024", "3|D.One = 01/03/2024", "2|D.Ne = 2024-02-29",
                                   "3|D.Bt = 2024-03-01", "4|D.Bt = 2024-01-31", "3|D.Nul = 2024-01-31")
             End Using
         Finally
