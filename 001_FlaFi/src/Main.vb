@@ -100,10 +100,12 @@ Module Main
                 Else
                     SetErrorLevel(ErrorLevel.SchemaError)
                     NotifyUser("Validation Start Failed.")
+                    GoTo halt
                 End If
             Catch ex As Exception
                 SetErrorLevel(ErrorLevel.SchemaError)
                 NotifyUser("Validation Failed.")
+                GoTo halt
             End Try
 
         End If
@@ -210,6 +212,9 @@ halt:
             key = Console.ReadKey(False)
             If UCase(key.KeyChar) = "C" Then
                 do_checks.Set()
+            Else
+                ' Any other key is read past, so a later c still cancels.
+                waiting_for_key = False
             End If
         End If
     End Sub

@@ -78,17 +78,17 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub PressingCStopsTheRun()
+    Public Sub PressingCStopsTheRunAfterAnyOtherKey()
         Using work As New Workspace()
             Using data As New StreamWriter(Path.Combine(work.Folder, "orders.csv"))
                 data.WriteLine("Id,Qty")
-                For row As Integer = 1 To 2000000
+                For row As Integer = 1 To 4000000
                     data.WriteLine(row & ",1")
                 Next
             End Using
             work.WriteSchema(Orders)
             Dim output As String = Nothing
-            Assert.Equal(2, work.RunInTerminal(output, {("Press [c] to cancel validation.", "c"), ("Press any Key to Exit", "x")}, "schema.xml"))
+            Assert.Equal(2, work.RunInTerminal(output, {("Press [c] to cancel validation.", "q"), ("Press [c] to cancel validation.", "c"), ("Press any Key to Exit", "x")}, "schema.xml"))
             Assert.Contains("Process was interupted during validation of file: orders.csv.", work.ExecutionLog())
         End Using
     End Sub
