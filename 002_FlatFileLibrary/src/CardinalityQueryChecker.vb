@@ -95,7 +95,7 @@ Public Class CardinalityQueryChecker : Inherits QueryChecker
             Return CType(_cond.SecondValue, Integer)
         End Get
         Set(ByVal value As Integer)
-            _cond.FirstValue = CStr(value)
+            _cond.SecondValue = CStr(value)
         End Set
     End Property
 

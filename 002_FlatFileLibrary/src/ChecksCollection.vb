@@ -37,7 +37,7 @@ Partial Public MustInherit Class ChecksCollection
 #Region "Functions"
 
     ''' <summary>
-    ''' Stops at the first child that fails to initiate.
+    ''' Stops at the first child that fails to initiate; a Where that fails to initiate fails too.
     ''' </summary>
     Public Overrides Function Initiate() As Boolean
         Dim ch As GeneralChecker
@@ -45,7 +45,7 @@ Partial Public MustInherit Class ChecksCollection
             If Not ch.Initiate() Then Return False
         Next
         If Me.Where IsNot Nothing Then
-            CType(Me.Where, ChecksCollection).Initiate()
+            If Not CType(Me.Where, ChecksCollection).Initiate() Then Return False
         End If
         Return True
     End Function

@@ -266,7 +266,12 @@ Public Class CompareChecker
         Else
             If _my_link Is Nothing Then SetLink(Parent, _my_column, _my_link)
             r = _my_link.LookupRow(row)
-            _cond.FirstValue = _my_column(r)
+            ' As for the reference column, no matching row gives Nothing.
+            If r >= 0 Then
+                _cond.FirstValue = _my_column(r)
+            Else
+                _cond.FirstValue = Nothing
+            End If
         End If
 
         If _ref_column.Datasource Is MyBase.Column.Datasource Then

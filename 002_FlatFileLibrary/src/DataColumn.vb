@@ -59,7 +59,7 @@ Public Class DataColumn
         Return True
     End Function
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        If TypeOf obj Is TableColumn Then
+        If TypeOf obj Is DataColumn Then
             Return Me = CType(obj, DataColumn)
         End If
         Return MyBase.Equals(obj)

@@ -128,10 +128,11 @@ Public Class DelimitedFile : Inherits FlatFile
         Dim sb As New StringBuilder
         For Each value In valuesArray
             If Not first_value Then sb.Append(_delimiter)
-            ' With a qualifier, every value is wrapped. {a, b} with "," and a double quote gives
-            ' "a","b". An empty collection gives "".
+            ' With a qualifier, every value is wrapped and a qualifier inside it doubled, so quoting
+            ' toggles back. {a, b} with "," and a double quote gives "a","b". An empty collection
+            ' gives "".
             If Not String.IsNullOrEmpty(_string_qualifier) Then
-                sb.Append(_string_qualifier & value & _string_qualifier)
+                sb.Append(_string_qualifier & Replace(value, _string_qualifier, _string_qualifier & _string_qualifier) & _string_qualifier)
             Else
                 sb.Append(value)
             End If

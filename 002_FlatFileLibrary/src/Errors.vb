@@ -172,13 +172,13 @@ Public Class ErrorLogger
     ''' Logs error as text
     ''' </summary>
     Public Function LogError(ByVal description As String, ByVal source As String) As Boolean
-        LogError(description, source, "")
+        Return LogError(description, source, "")
     End Function
     ''' <summary>
     ''' Logs error as text
     ''' </summary>
     Public Function LogError(ByVal description As String, ByVal source As String, ByVal parameters As String) As Boolean
-        LogError(description, source, parameters, 0)
+        Return LogError(description, source, parameters, 0)
     End Function
     ''' <summary>
     ''' Logs error as text
@@ -191,7 +191,7 @@ Public Class ErrorLogger
         err.Source = source
         err.ErrorLine = errorLine
         err.Parameters = parameters
-        LogError(err)
+        Return LogError(err)
     End Function
     ''' <summary>
     ''' Saves execution log into text file
@@ -202,7 +202,8 @@ Public Class ErrorLogger
         If Errors Is Nothing OrElse Errors.Count = 0 Then Return True
 
         Dim path As String = System.IO.Path.GetDirectoryName(fileName)
-        If Not System.IO.Directory.Exists(path) Then
+        ' A bare file name has no folder to create.
+        If path <> "" AndAlso Not System.IO.Directory.Exists(path) Then
             Try
                 System.IO.Directory.CreateDirectory(path)
             Catch ioerr As IOException
@@ -226,10 +227,13 @@ Public Class ErrorLogger
             Next
         Catch e As ArgumentException
             LogError("Failed to save log as name of the execution log file is wrong: " & fileName & ".", e)
+            Return False
         Catch ioerr As IOException
             LogError("Failed to save log due to IO error", ioerr)
+            Return False
         Catch oerr As ObjectDisposedException
             LogError("Failed to save log because file stream was not open.", oerr)
+            Return False
         Finally
             ' Runs after any of the caught failures too, so the file handle is released either
             ' way.

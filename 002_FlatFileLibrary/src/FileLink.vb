@@ -185,7 +185,7 @@ Partial Public Class FileLink
         pk = _pk
 
         If fg Is Nothing Then
-            GlobalErr.logger.LogError("Foreign Key column name is wrong: " & _fk.FullName & "", func)
+            GlobalErr.logger.LogError("Foreign Key column name is wrong", func)
             Return False
         End If
 
@@ -197,7 +197,7 @@ Partial Public Class FileLink
         End If
 
         If pk Is Nothing Then
-            GlobalErr.logger.LogError("Primary Key column name is wrong: " & _pk.FullName & "", func)
+            GlobalErr.logger.LogError("Primary Key column name is wrong", func)
             Return False
         End If
 
@@ -239,9 +239,8 @@ Partial Public Class FileLink
             If errored = False AndAlso _enforce Then
                 'throw the error if none of the primary keys match
                 If _where Is Nothing OrElse _where.Evaluate(row) Then
-                    ' currentAction is still Nothing when passed to AddError. The action is
-                    ' applied to the row through AddAction.
-                    File.AddError(fg, row + 1, currentAction, fKey, Me)
+                    ' The error records the action, which is applied to the row through AddAction.
+                    File.AddError(fg, row + 1, _action, fKey, Me)
                     currentAction = _action
                 End If
 
@@ -589,13 +588,13 @@ Partial Public Class FileLink
 
     Public Function Evaluate(ByVal row As Integer) As Boolean Implements IDataRule.Evaluate
 
-        ' row is a position in _index, not a file row. A row at or past Count throws from the List
-        ' indexer. The result is True only for an entry with exactly two items whose first item is
-        ' greater than 0.
+        ' Every row has its entry at its own position. A row at or past Count throws from the List
+        ' indexer. The result is True only for an entry with exactly two items, the row and its
+        ' match.
         Dim rows As List(Of Integer) = Me._index.Item(row)
         If Not rows Is Nothing Then
             If rows.Count = 2 Then
-                If rows.Item(0) > 0 Then
+                If rows.Item(0) >= 0 Then
                     Return True
                 End If
             End If
@@ -608,8 +607,8 @@ Partial Public Class FileLink
     End Function
 
     Public Function RunChecks(wait As System.Threading.AutoResetEvent) As Boolean Implements IDataRule.RunChecks
-        ' The index is built only when it is empty, so repeated runs reuse it.
-        If _index.Count = 0 AndAlso Not Me.PopulateIndex() Then
+        ' The index is built only when it is missing or empty, so repeated runs reuse it.
+        If (_index Is Nothing OrElse _index.Count = 0) AndAlso Not Me.PopulateIndex() Then
             Return False
         End If
 
@@ -621,7 +620,8 @@ Partial Public Class FileLink
             If Evaluate(i) = False Then
                 errors += 1
 
-                Me.Column.Table.AddError(Me.Column, i, currentAction, Me.Column(i), Me)
+                ' AddError takes the row counted from 1, as every rule gives it.
+                Me.Column.Table.AddError(Me.Column, i + 1, Me._action, Me.Column(i), Me)
                 currentAction = Me._action
 
 

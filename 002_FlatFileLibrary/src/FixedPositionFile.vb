@@ -51,7 +51,8 @@ Public Class FixedPositionFile
         'the line
         Dim line As String = ""
         ' Columns are handled in Columns order, and each value is appended once the line length
-        ' reaches StartAt. Example: StartAt 3 and 8 with "ab" and "cd" give "   ab   cd".
+        ' reaches StartAt - 1, since StartAt is 1-based as in SplitLine. Example: StartAt 3 and 8
+        ' with "ab" and "cd" give "  ab   cd".
         Dim pos As Integer
         'the column being analyzed
         Dim col As FixedPositionFileColumn
@@ -71,13 +72,13 @@ Public Class FixedPositionFile
                         'if the line has the appropriate length, add the value
                         '.e.g if col1 has start at 1 and col2  on 5 then
                         'if the length of the result is blank add Col#1 "    " then Col#2
-                        If line.Length = col.StartAt Then
+                        If line.Length = col.StartAt - 1 Then
                             ' Values are neither padded nor cut to Length. If an earlier value
                             ' already ran past StartAt, this value is dropped.
                             line += field
-                        ElseIf line.Length < col.StartAt Then
+                        ElseIf line.Length < col.StartAt - 1 Then
                             'if the length is less than the current value, pad it before adding the value
-                            While line.Length < col.StartAt
+                            While line.Length < col.StartAt - 1
                                 line += " "
                             End While
                             line += field

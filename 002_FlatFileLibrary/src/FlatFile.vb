@@ -115,6 +115,7 @@ Imports System.ComponentModel.TypeDescriptor
             Else
                 MyBase.HasHeader = False
             End If
+            Return MyBase.HasHeader
         Else
             'If null (not specified in old version of the schema), give a default to false.
             Return False
@@ -172,9 +173,9 @@ Imports System.ComponentModel.TypeDescriptor
         ' read, so Header may stay Nothing and the file is returned without columns.
         file.HasHeader = True
         If getColumNames AndAlso System.IO.File.Exists(filePath) Then
-            Dim sr = New StreamReader(filePath)
-            If Not file.LoadHeader(sr) Then Throw New FileFormatException("Failed to load file header.")
-            sr.Close()
+            Using sr = New StreamReader(filePath)
+                If Not file.LoadHeader(sr) Then Throw New FileFormatException("Failed to load file header.")
+            End Using
         End If
 
         If file.Header Is Nothing Then Return file
@@ -532,6 +533,7 @@ Imports System.ComponentModel.TypeDescriptor
             _valid_stream = New StreamWriter(valid_path)
             streamReader = New StreamReader(GetFullPath())
         Catch e As IOException
+            If _valid_stream IsNot Nothing Then _valid_stream.Close()
             logger.LogError("Failed to save valide records.", e)
             Return False
         End Try
@@ -878,7 +880,7 @@ Imports System.ComponentModel.TypeDescriptor
                     _path = Value
                 ElseIf Not _path Is Nothing Then
                     If Not Datasources Is Nothing Then
-                        If _path = Datasources.Path Then
+                        If Value = Datasources.Path Then
                             _path = Nothing
                         Else
                             _path = Value
@@ -930,7 +932,7 @@ Imports System.ComponentModel.TypeDescriptor
 #Region " Methods "
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return Me = CType(obj, FlatFile)
+        Return TypeOf obj Is FlatFile AndAlso Me = CType(obj, FlatFile)
     End Function
 
     Public Overrides Function GetHashCode() As Integer

@@ -184,7 +184,7 @@ Public Class FlatFileSchema
     End Property
 
     ''' <summary>
-    ''' Starts True and only ValidationCallBack changes it, always to False.
+    ''' Set True by each DefinitionIsValid call; only ValidationCallBack changes it, always to False.
     ''' </summary>
     Private m_success As Boolean = True
     ' Display any warnings or errors.
@@ -198,6 +198,7 @@ Public Class FlatFileSchema
     ''' to the end so every node is validated.
     ''' </summary>
     Public Function DefinitionIsValid(ByVal xmlFile As String) As Boolean
+        m_success = True
         Dim txtreader As XmlTextReader = New XmlTextReader(xmlFile)
         txtreader.XmlResolver = Nothing
         Dim settings As XmlReaderSettings = New XmlReaderSettings()
@@ -212,8 +213,13 @@ Public Class FlatFileSchema
         ' Create the XmlReader object.
         Dim xmlDoc As XmlReader = XmlReader.Create(txtreader, settings)
         ' Parse the file.
-        Do While xmlDoc.Read()
-        Loop
+        Try
+            Do While xmlDoc.Read()
+            Loop
+        Finally
+            xmlDoc.Close()
+            txtreader.Close()
+        End Try
         Return m_success
     End Function
 
@@ -344,6 +350,11 @@ Public Class FlatFileSchema
             _execution_log_path = Nothing
         End If
 
+        ' A definition loaded again replaces the one held.
+        _files.Clear()
+        _file_links.Clear()
+        _external_connections = New ConnectionCollection(Me)
+        _query_templates = New TemplateCollection(Me)
         ' Links are attached to files by alias as they are read, so files must come before
         ' links in the definition. GetNode writes them in that order.
         For Each element As XmlNode In defNode
@@ -630,8 +641,8 @@ Public Class FlatFileSchema
                             sw.WriteLine(vError.Row & vbTab & file.AliasName & "." & vError.Column.Name & " = " & vError.Value)
                             ' Polls the stop signal without blocking. WaitOne on an
                             ' AutoResetEvent also resets it when it returns True. _stopProcess
-                            ' is only assigned by RunChecks.
-                            If _stopProcess.WaitOne(0, False) Then
+                            ' is only assigned by RunChecks, so before a run there is none.
+                            If _stopProcess IsNot Nothing AndAlso _stopProcess.WaitOne(0, False) Then
                                 logger.LogError("Error logging was stoped on the file [" _
                                                 & file.AliasName & "]", "SaveLog")
                                 Return False

@@ -178,7 +178,7 @@ Partial Public MustInherit Class GeneralChecker
     Public Overridable Function RunChecks(ByVal wait As System.Threading.AutoResetEvent) As Boolean Implements IDataRule.RunChecks
         _wait = wait
 
-        Initiate()
+        Return Initiate()
     End Function
 
     Public Overridable Function Evaluate() As Boolean
@@ -205,7 +205,7 @@ Partial Public MustInherit Class GeneralChecker
                 Try
                     If Not Me.Evaluate(Row) Then
                         errors += 1
-                        _column.Datasource.AddError(_column, Row + 1, ac, Me.CurrentValue, Me)
+                        _column.Datasource.AddError(_column, Row + 1, _action, Me.CurrentValue, Me)
                         ac = _action
                     End If
                 Catch ex As IndexOutOfRangeException
@@ -381,6 +381,8 @@ Partial Public MustInherit Class GeneralChecker
     End Property
 
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
+        ' Unique rules go after the others; rules of the same side are equal, so sorts stay consistent.
+        If (Type = DataRuleType.Unique) = (CType(obj, GeneralChecker).Type = DataRuleType.Unique) Then Return 0
         If Type = DataRuleType.Unique Then
             Return 1
         Else
@@ -388,8 +390,11 @@ Partial Public MustInherit Class GeneralChecker
         End If
     End Function
 
+    ''' <summary>
+    ''' A check equals only itself, so removing it from its group removes no other check.
+    ''' </summary>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return Type = CType(obj, GeneralChecker).Type
+        Return obj Is Me
     End Function
 
     Public Overrides Function GetHashCode() As Int32

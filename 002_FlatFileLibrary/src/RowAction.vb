@@ -40,8 +40,8 @@ Public MustInherit Class RowAction
     End Operator
 
     Public Shared Operator >(ByVal action1 As RowAction, ByVal action2 As RowAction) As Boolean
-        ' Greater means neither less nor equal by the = operator below.
-        If (action1 < action2) OrElse action1 = action2 Then Return False Else Return True
+        ' Greater means neither less nor of the same type.
+        If (action1 < action2) OrElse action1.Type = action2.Type Then Return False Else Return True
     End Operator
 
 
@@ -185,7 +185,8 @@ Public MustInherit Class RowAction
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
+        ' Actions that = finds equal have equal targets, Delete's being Nothing.
+        Return (TargetText & "").GetHashCode()
     End Function
 
     ''' <summary>
@@ -199,7 +200,7 @@ Public MustInherit Class RowAction
         If action1 Is Nothing And Not action2 Is Nothing Then Return False
         If action1.Type = EnumActionType.Delete Then
             If action2.Type = EnumActionType.Delete Then Return True Else Return False
-        ElseIf action1.Type = EnumActionType.Move OrElse action1.Type = EnumActionType.Copy AndAlso (action2.Type = EnumActionType.Move OrElse action2.Type = EnumActionType.Copy) Then
+        ElseIf (action1.Type = EnumActionType.Move OrElse action1.Type = EnumActionType.Copy) AndAlso (action2.Type = EnumActionType.Move OrElse action2.Type = EnumActionType.Copy) Then
             Return action1.TargetText = action2.TargetText
         End If
     End Operator

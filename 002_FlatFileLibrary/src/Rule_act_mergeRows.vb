@@ -118,6 +118,8 @@ Public Class MergeProcessor
         Me._end_with = endWith
         Me._join_with = joinWith
         Me._action = action
+        ' The parts given are those of a Concatenate.
+        Me._aggr = AddressOf Concatenate
     End Sub
 
     Public ReadOnly Property Column() As DataColumn
@@ -184,7 +186,7 @@ Public Class MergeProcessor
                         Case "EndWith"
                             Me._end_with = New ColumnOrText(child_item, action)
                         Case "JoinWith"
-                            Me._join_with = child_item.InnerXml
+                            Me._join_with = child_item.Value
                         Case "SourceColumn"
                             Me._source_column = New ColumnOrName(child_item.GetAttribute("Name", ""), Me._action.Check)
                     End Select
@@ -199,15 +201,18 @@ Public Class MergeProcessor
 
     ''' <summary>
     ''' StartWith and EndWith are written only when set. JoinWith is always written, and is empty
-    ''' when not set.
+    ''' when not set. Texts are written as text and read back as text.
     ''' </summary>
     Public Function GetNode() As System.Xml.XmlNode
         Dim new_element As XmlNode
         Dim temp As XmlNode
         new_element = Me._action.Column.Document.CreateElement("Concatenate")
 
-        temp = Me._action.Column.Document.CreateElement("Column")
-        CustomGeneralFunctions.XmlNodeAppendAttribute(temp, "Name", Me._column.Name)
+        ' The destination is the Column attribute and the source a SourceColumn element, as the
+        ' reader takes them.
+        CustomGeneralFunctions.XmlNodeAppendAttribute(new_element, "Column", Me._column.Name)
+        temp = Me._action.Column.Document.CreateElement("SourceColumn")
+        CustomGeneralFunctions.XmlNodeAppendAttribute(temp, "Name", Me._source_column.Name)
         new_element.AppendChild(temp)
 
         If Not Me._start_with Is Nothing Then
@@ -250,12 +255,12 @@ Public Class ColumnOrText
         Me._action = action
         Dim temp As XPathNavigator = definition.CreateNavigator
         Me._name = temp.LocalName
-        ' A Column child selects column mode. Otherwise the element's inner XML becomes the text.
+        ' A Column child selects column mode. Otherwise the element's text becomes the text.
         If temp.MoveToChild("Column", "") Then
             Dim _col_name As String = temp.GetAttribute("Name", "")
             Me._column = New ColumnOrName(_col_name, action.Check)
         Else
-            Me._text = temp.InnerXml
+            Me._text = temp.Value
         End If
     End Sub
 

@@ -158,11 +158,12 @@ Public MustInherit Class DataTable
         Return UCase(file1.AliasName) = UCase(file2.AliasName)
     End Operator
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return Me = CType(obj, DataTable)
+        Return TypeOf obj Is DataTable AndAlso Me = CType(obj, DataTable)
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
+        ' Tables with the same alias are equal, so they hash alike.
+        Return UCase(AliasName & "").GetHashCode()
     End Function
 
     Public Shared Operator <>(ByVal file1 As DataTable, ByVal file2 As DataTable) As Boolean
@@ -170,16 +171,16 @@ Public MustInherit Class DataTable
     End Operator
     Default Public Property ColumnToLoad(ByVal name As String) As DataColumn
         Get
-            ' Reads _columns_load directly, so the list must already exist. The first name
-            ' match, ignoring case, wins.
-            For Each column As DataColumn In _columns_load
+            ' The first name match, ignoring case, wins.
+            For Each column As DataColumn In ColumnsToLoad
                 If UCase(column.Name) = UCase(name) Then Return column
             Next
             Return Nothing
         End Get
         Set(ByVal value As DataColumn)
-            For Each column As DataColumn In ColumnsToLoad
-                If UCase(column.Name) = UCase(name) Then column = value
+            ' The list entry itself is replaced, so the table loads value in its place.
+            For index As Integer = 0 To ColumnsToLoad.Count - 1
+                If UCase(_columns_load(index).Name) = UCase(name) Then _columns_load(index) = value
             Next
         End Set
     End Property

@@ -168,7 +168,7 @@ Public Class TableColumn
         If Not String.IsNullOrEmpty(col1.Name) AndAlso Not String.IsNullOrEmpty(col2.Name) Then
             Return UCase(col1.Name) = UCase(col2.Name)
         Else
-            Return col1.Index >= 0 AndAlso col2.Index > 0 AndAlso col1.Index = col2.Index
+            Return col1.Index >= 0 AndAlso col2.Index >= 0 AndAlso col1.Index = col2.Index
         End If
     End Operator
 

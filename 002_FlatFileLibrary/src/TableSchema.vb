@@ -267,7 +267,7 @@ Partial Public MustInherit Class Table
         Get
             Try
                 Return matrix(row).Item(column)
-            Catch ex As IndexOutOfRangeException
+            Catch ex As ArgumentOutOfRangeException
                 GlobalErr.logger.LogError("Column Index = " & column & " is out of bounds for RowIndex= " & row, "Table.Cell")
                 Throw
             End Try
@@ -275,7 +275,7 @@ Partial Public MustInherit Class Table
         Set(ByVal Value As String)
             Try
                 matrix(row).Item(column) = Value
-            Catch ex As IndexOutOfRangeException
+            Catch ex As ArgumentOutOfRangeException
                 GlobalErr.logger.LogError("Column Index = " & column & " is out of bounds for RowIndex= " & row, "Table.Cell")
                 Throw
             End Try

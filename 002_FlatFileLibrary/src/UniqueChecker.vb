@@ -24,7 +24,7 @@ Partial Public Class UniqueChecker
 
     ''' <summary>
     ''' A MergeRows action is also kept in _merge so that AddDuplicate can record each duplicate
-    ''' against its master; other actions are only passed to the base.
+    ''' against its master; other actions are only passed to the base and clear _merge.
     ''' </summary>
     Public Overrides Property Action() As RowAction
         Get
@@ -34,6 +34,8 @@ Partial Public Class UniqueChecker
             MyBase.Action = value
             If TypeOf (value) Is MergeRows Then
                 _merge = value
+            Else
+                _merge = Nothing
             End If
         End Set
     End Property
@@ -244,8 +246,10 @@ Partial Public Class MultipleUniqueChecker
         _unique_columns = New List(Of ColumnOrName)()
         For Each list_column As DataColumn In columns
             _unique_columns.Add(New ColumnOrName(list_column))
+            ' The index column, when listed, is the listed entry, so GetNode marks it.
+            If list_column Is indexColumn Then _hash_column = _unique_columns(_unique_columns.Count - 1)
         Next
-        _hash_column = New ColumnOrName(indexColumn)
+        If _hash_column Is Nothing Then _hash_column = New ColumnOrName(indexColumn)
     End Sub
 
     Friend Overrides Function GetNode() As System.Xml.XmlNode
@@ -274,6 +278,8 @@ Partial Public Class MultipleUniqueChecker
             For Each unique_column As ColumnOrName In _unique_columns
                 unique_column.Initiate()
             Next
+        Else
+            Return False
         End If
         ' Without a marked column, the first column is used for the index, so at least one Column
         ' element is required.

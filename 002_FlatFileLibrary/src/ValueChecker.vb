@@ -152,6 +152,9 @@ Partial Public Class ValueChecker
     Sub New(ByVal myColumn As DataColumn, ByVal column As DataColumn, ByVal checkFunction As ValueCheckerType, ByVal operatorType As String, ByVal value As String, ByVal allowNullValues As Boolean)
         If Not myColumn Is Nothing Then
             _my_column = myColumn
+        Else
+            ' Without a column of its own the rule checks its column, as a rule read from XML does.
+            _my_column = column
         End If
         If Not column Is Nothing Then
             Me.Column = column

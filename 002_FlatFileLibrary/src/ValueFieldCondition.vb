@@ -153,8 +153,8 @@ Public Class ValueFieldCondition
     End Property
 
     ''' <summary>
-    ''' Null tests never take a parameter and IN always does. The other operators take one only for
-    ''' a non-empty value.
+    ''' Null tests never take a parameter and IN always does. = and != take one only for a non-empty
+    ''' value, which ConditionText otherwise turns into a null test; the others always do.
     ''' </summary>
     Private ReadOnly Property NeedParameter() As Boolean
         Get
@@ -164,7 +164,7 @@ Public Class ValueFieldCondition
                 Case EnumOperator.IsIn
                     Return True
                 Case Else
-                    If String.IsNullOrEmpty(CStr(_value)) Then
+                    If String.IsNullOrEmpty(CStr(_value)) AndAlso (Me.Condition = EnumOperator.IsEqual OrElse Me.Condition = EnumOperator.NotEquals) Then
                         Return False
                     Else
                         Return True

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports FlatFileLibrary
 Imports Xunit
 
 ''' <summary>
@@ -12,7 +13,11 @@ Public Class ActionTests
     ''' </summary>
     Private Shared Function Validate(ByVal work As Workspace, ByVal columns As String) As Boolean
         work.Write("data.csv", Data)
-        Return work.Validate("<File Name=""data.csv"" Alias=""D"" Delimiter="","" StringQualifier=""&quot;"" HasHeader=""True"" SaveTo=""out\valid.csv""><Columns><Column Name=""Id""/>" & columns & "</Columns></File>")
+        Return work.Validate(DataFile(columns))
+    End Function
+
+    Private Shared Function DataFile(ByVal columns As String) As String
+        Return "<File Name=""data.csv"" Alias=""D"" Delimiter="","" StringQualifier=""&quot;"" HasHeader=""True"" SaveTo=""out\valid.csv""><Columns><Column Name=""Id""/>" & columns & "</Columns></File>"
     End Function
 
     Private Shared Function QtyRule(ByVal action As String) As String
@@ -68,6 +73,26 @@ Public Class ActionTests
                 "<StartWith>(</StartWith><EndWith>)</EndWith><JoinWith>+</JoinWith><SourceColumn Name=""Tag""/></Concatenate>" &
                 "<Concatenate Column=""Name""><SourceColumn Name=""Name""/><JoinWith>/</JoinWith></Concatenate></Merge></Action></Unique></Column>"))
             Assert.Equal({Data(0), """1"",""Ann/Cy"",""5"",""g1"",""(a+c )""", Data(2)}, work.Lines("out/valid.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MergeProcessorsAndActionsThatACallerSetsApply()
+        Using work As New Workspace()
+            work.Write("data.csv", Data)
+            Dim files As New FlatFileSchema(work.WriteSchema(DataFile("<Column Name=""Name""/><Column Name=""Tag""/><Column Name=""Group""><Unique><Action><Merge>" &
+                "<Concatenate Column=""Tag""><JoinWith>+</JoinWith><SourceColumn Name=""Tag""/></Concatenate></Merge></Action></Unique></Column>")))
+            Dim unique As GeneralChecker = files("D").Column("Group").Checks(0)
+            Dim merge As MergeRows = unique.Action
+            ' Another action in place of the merge acts on the duplicates alone.
+            unique.Action = RowAction.Create(EnumActionType.Delete, unique, Nothing)
+            Assert.True(Workspace.Validate(files))
+            Assert.Equal({Data(0), Data(1), Data(2)}, work.Lines("out/valid.csv"))
+            unique.Action = merge
+            merge.AddProcessor(New MergeProcessor(files("D").Column("Name"), files("D").Column("Name"), Nothing, Nothing, "/", merge))
+            File.Delete(Path.Combine(work.Folder, "out", "valid.csv"))
+            Assert.True(Workspace.Validate(files))
+            Assert.Equal({Data(0), """1"",""Ann/Cy"",""5"",""g1"",""a+c""", Data(2)}, work.Lines("out/valid.csv"))
         End Using
     End Sub
 

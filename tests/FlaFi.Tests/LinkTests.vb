@@ -1,4 +1,5 @@
 Imports System.IO
+Imports FlatFileLibrary
 Imports Xunit
 
 ''' <summary>
@@ -22,11 +23,14 @@ Public Class LinkTests
             WriteData(work)
             Assert.True(work.Validate(
                 Orders("<Column Name=""ProductCode""><Value Column=""Products.Price"" Condition=""&gt;"" Value=""0""/></Column>" &
-                       "<Column Name=""Qty""><Compare Column=""Products.MaxQty"" Condition=""&lt;=""/></Column>") & Products &
+                       "<Column Name=""Qty""><Compare Column=""Products.MaxQty"" Condition=""&lt;=""/></Column>" &
+                       "<Column Name=""Id""><Compare Condition=""&gt;=""><Column Name=""Products.MaxQty""/><Column Name=""Qty""/></Compare></Column>") & Products &
                 "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code""/>"))
             ' "abc" does not match "ABC" here: the link is case-sensitive unless it says otherwise.
-            ' DEF's price is read though an empty key comes before it.
-            work.AssertErrors("4|Orders.ProductCode = 0", "2|Orders.Qty = 2", "3|Orders.Qty = 1", "4|Orders.Qty = 5", "5|Orders.Qty = 1")
+            ' DEF's price is read though an empty key comes before it. A key without a match gives
+            ' a blank linked value on either side of a Compare.
+            work.AssertErrors("4|Orders.ProductCode = 0", "2|Orders.Qty = 2", "3|Orders.Qty = 1", "4|Orders.Qty = 5", "5|Orders.Qty = 1",
+                              "2|Orders.Id = ", "3|Orders.Id = ", "4|Orders.Id = 4", "5|Orders.Id = ")
             Assert.False(File.Exists(Path.Combine(work.Folder, "products_out.csv")))
         End Using
     End Sub
@@ -40,6 +44,23 @@ Public Class LinkTests
                 "<Enforce><Where><Value Column=""Id"" Condition=""!="" Value=""2""/></Where><Action><Delete/></Action></Enforce></Link>"))
             work.AssertErrors("5|Orders.ProductCode = XYZ")
             Assert.Equal({"Id,ProductCode,Qty", "1,abc,2", "2,,1", "3,DEF,5"}, work.Lines("orders_out.csv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALinkRunAsARuleReportsTheRowsWithoutAMatch()
+        Using work As New Workspace()
+            WriteData(work)
+            Dim files As New FlatFileSchema(work.WriteSchema(Orders("<Column Name=""ProductCode""/>") & Products &
+                "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False""/>"))
+            Dim link As FileLink = files.Links.Single()
+            Dim wait As New Threading.AutoResetEvent(False)
+            ' Before the files are read there is nothing to index.
+            Assert.False(link.RunChecks(wait))
+            Assert.True(files("Orders").Load(wait))
+            Assert.True(link.Load(wait))
+            Assert.False(link.RunChecks(wait))
+            Assert.Equal({"3 ", "5 XYZ"}, files("Orders").Errors.Select(Function(e) e.Row & " " & e.Value))
         End Using
     End Sub
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports FlatFileLibrary
 Imports Microsoft.Data.Sqlite
 Imports Xunit
 
@@ -54,6 +55,11 @@ Public Class QueryTests
             Assert.True(Validate(work, "<Query Connection=""ref"" RowCount=""1"" Condition=""=""><From>Products</From><WhereFields>" &
                 "<ValueField Name=""Active"" Type=""Integer"" Condition=""="" Value=""1""/><MapField Name=""Code"" Type=""VarChar""/></WhereFields></Query>"))
             work.AssertErrors("3|O.Code = ZZ", "4|O.Code = C3", "5|O.Code = B2")
+            ' A count that a caller sets takes the place of the schema's.
+            Dim files As New FlatFileSchema(Path.Combine(work.Folder, "schema.xml"))
+            CType(files("O").Column("Code").Checks(0), CardinalityQueryChecker).RowsCount = 2
+            Assert.True(Workspace.Validate(files))
+            work.AssertErrors("2|O.Code = A1", "3|O.Code = ZZ", "5|O.Code = B2")
         End Using
     End Sub
 

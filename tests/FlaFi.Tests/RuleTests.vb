@@ -29,14 +29,16 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub FixedPositionFileReadsColumnsByStartAndLength()
+    Public Sub FixedPositionFileReadsAndWritesColumnsByStartAndLength()
         Using work As New Workspace()
             work.Write("fixed.txt", "001Anna 0042", "002Bob  0100")
-            Assert.True(work.Validate("<File Name=""fixed.txt"" Alias=""F"" Type=""Fixed""><Columns>" &
+            Assert.True(work.Validate("<File Name=""fixed.txt"" Alias=""F"" Type=""Fixed"" SaveTo=""out.txt""><Columns>" &
                 "<Column Name=""Id"" StartAt=""1"" Length=""3""/>" &
-                "<Column Name=""Amount"" StartAt=""9"" Length=""4""><Value Column=""Amount"" Condition=""&lt;"" Value=""100""/></Column>" &
+                "<Column Name=""Amount"" StartAt=""9"" Length=""4""><Value Column=""Amount"" Condition=""&lt;"" Value=""100""><Action><Replace Value=""0099""/></Action></Value></Column>" &
                 "</Columns></File>"))
             work.AssertErrors("2|F.Amount = 0100")
+            ' A rewritten line keeps each column at its StartAt.
+            Assert.Equal({"001Anna 0042", "002     0099"}, work.Lines("out.txt"))
         End Using
     End Sub
 
@@ -102,6 +104,16 @@ Public Class RuleTests
             Environment.SetEnvironmentVariable("TZ", zone)
             TimeZoneInfo.ClearCachedData()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub AColumnMayHoldManyRules()
+        Using work As New Workspace()
+            work.Write("data.csv", "Qty", "5", "150")
+            Assert.True(work.Validate(Delimited("<Column Name=""Qty"">" &
+                String.Concat(Enumerable.Range(101, 17).Select(Function(limit) "<Value Column=""Qty"" Condition=""&lt;"" Value=""" & limit & """/>")) & "</Column>")))
+            work.AssertErrors("3|D.Qty = 150")
+        End Using
     End Sub
 
     <Fact>

@@ -31,7 +31,8 @@ Public Class SchemaTests
                 "<Column Name=""Lo""/></Columns></File>" &
                 "<File Name=""products.csv"" Alias=""Products"" Delimiter="","" HasHeader=""True"" Lookup=""True""><Columns><Column Name=""Code""/><Column Name=""MaxQty""/></Columns></File>" &
                 "<File Name=""fixed.txt"" Alias=""F"" Type=""Fixed""><Columns><Column Name=""Id"" StartAt=""1"" Length=""3""><And><Empty/><Value Column=""Id"" Condition=""LIKE"" Value=""0*""/></And></Column></Columns></File>" &
-                "<File Name=""plain.txt"" Alias=""P"" Delimiter=""|""><Columns><Column Name=""Num"" Index=""1""><Value Column=""Num"" Condition=""&gt;"" Value=""20""/></Column></Columns></File>" &
+                "<File Name=""plain.txt"" Alias=""P"" Delimiter=""|""><Columns><Column Name=""Num"" Index=""1""><Value Column=""Num"" Condition=""&gt;"" Value=""20""/>" &
+                "<Unique><Action><Merge><Concatenate Column=""Num""><JoinWith>+</JoinWith><SourceColumn Name=""Num""/></Concatenate></Merge></Action></Unique></Column></Columns></File>" &
                 "<Link DataFile=""Orders"" ForeignKey=""Code"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False""><Enforce><Where><Value Column=""Id"" Condition=""!="" Value=""2""/></Where><Action><Delete/></Action></Enforce></Link>")
             ' Saved before the run, while the link's Where is not yet initiated.
             Dim first As New FlatFileSchema(original)
@@ -50,6 +51,39 @@ Public Class SchemaTests
             Assert.Equal(valid, work.Lines("out/orders.csv"))
             Assert.NotEmpty(expected)
             Assert.False(New FlatFileSchema().Save())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACallerMayMoveAFileAndRemoveARuleThenSaveTheLogOfItsRun()
+        Using work As New Workspace()
+            work.Write("in/data.csv", "Qty", "5", "150")
+            Dim files As New FlatFileSchema(work.WriteSchema("<File Name=""data.csv"" Alias=""D"" Delimiter="","" HasHeader=""True""><Columns><Column Name=""Qty"">" &
+                "<Value Column=""Qty"" Condition=""&gt;"" Value=""10""/><Value Column=""Qty"" Condition=""&lt;"" Value=""100""/></Column></Columns></File>"))
+            Dim data As FlatFile = files("D")
+            data.Path = files.Path
+            data.Path = Path.Combine(work.Folder, "in")
+            data.Column("Qty").Checks(1).Remove()
+            Assert.True(data.RunChecks(New AutoResetEvent(False)))
+            Assert.True(files.SaveLog(Path.Combine(work.Folder, "errors.txt")))
+            work.AssertErrors("2|D.Qty = 5")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExecutionLoggerSavesToTheFileNamedAndSaysWhenItCannot()
+        Using work As New Workspace()
+            Dim log As New ErrorLogger()
+            Assert.True(log.LogError("Something failed", "Test"))
+            Dim folder As String = Environment.CurrentDirectory
+            Environment.CurrentDirectory = work.Folder
+            Try
+                Assert.True(log.SaveLog("execution.txt"))
+            Finally
+                Environment.CurrentDirectory = folder
+            End Try
+            Assert.Contains("Error Message: Something failed", work.ExecutionLog())
+            Assert.False(log.SaveLog(Path.Combine(work.Folder, New String("a"c, 300) & ".txt")))
         End Using
     End Sub
 
@@ -79,8 +113,9 @@ Public Class SchemaTests
     Public Sub DefinitionCheckShowsEachWarningInAMessageBoxThenGivesFalse()
         Using work As New Workspace()
             Dim definition As String = work.Write("unchecked.xml", "<?xml version=""1.0""?>", "<Files><File Name=""a.csv""/></Files>")
-            ' Xvfb picks a free display and writes its number.
-            Dim xvfb As New ProcessStartInfo("Xvfb", {"-displayfd", "1", "-nolisten", "tcp", "-screen", "0", "1024x768x24"})
+            ' Xvfb picks a free display and writes its number. It must not reset when its last client
+            ' (an xdotool call) leaves, or the example may find no display.
+            Dim xvfb As New ProcessStartInfo("Xvfb", {"-displayfd", "1", "-nolisten", "tcp", "-noreset", "-screen", "0", "1024x768x24"})
             xvfb.RedirectStandardOutput = True
             Using display As Process = Process.Start(xvfb)
                 Try
