@@ -55,8 +55,9 @@ Public Class LinkTests
                 "<Link DataFile=""Orders"" ForeignKey=""ProductCode"" Lookup=""Products"" PrimaryKey=""Code"" CaseSensitive=""False""/>"))
             Dim link As FileLink = files.Links.Single()
             Dim wait As New Threading.AutoResetEvent(False)
-            ' Before the files are read there is nothing to index.
+            ' Before the files are read there is nothing to index, and without a key column neither.
             Assert.False(link.RunChecks(wait))
+            Assert.False(New FileLink(Nothing, link.PrimaryKey, files, True).PopulateIndex())
             Assert.True(files("Orders").Load(wait))
             Assert.True(link.Load(wait))
             Assert.False(link.RunChecks(wait))
