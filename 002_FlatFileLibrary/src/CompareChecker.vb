@@ -29,9 +29,8 @@ Public Class CompareChecker
 
         Dim def As XPathNavigator
         def = definition.CreateNavigator
-        Dim i As Integer
 
-        ' The index is set only when the attribute is present and non-empty; otherwise it stays 0.
+        ' The index is set only when the attribute is present and non-empty; otherwise it stays -1.
         ' The implicit conversion to Integer throws on non-numeric text.
         If def.GetAttribute("Index", "") <> "" Then
             _ref_column_index = def.GetAttribute("Index", "")
@@ -54,7 +53,7 @@ Public Class CompareChecker
                 'Getting Column Name and Index
                 _my_column_str = def.GetAttribute("Name", "")
                 If def.GetAttribute("Index", "") <> "" Then _my_column_index = def.GetAttribute("Index", "")
-                If _my_column_str Is Nothing AndAlso _my_column_index < 0 Then
+                If String.IsNullOrEmpty(_my_column_str) AndAlso _my_column_index < 0 Then
 
                     Throw New XmlException("Either Name or Index Attribute should be provided " &
                              "in Column node of the Compare rule")
@@ -73,14 +72,15 @@ Public Class CompareChecker
             End If
         Else
             'If string is empty or nothing then there is no need in assiging anything. All done in _ref_column
-            If String.IsNullOrEmpty(_ref_column_str) And (i = -1) Then
-                Throw New XmlException("Either Index or Name attribute should be provided in Column node")
-            End If
             ' With a Column attribute, the checked value comes from the rule's own column.
             If Not String.IsNullOrEmpty(_ref_column_str) Then
                 _my_column = column
             End If
 
+        End If
+        ' Whichever form named it, the reference column needs a name or an index.
+        If String.IsNullOrEmpty(_ref_column_str) And (_ref_column_index = -1) Then
+            Throw New XmlException("Either Index or Name attribute should be provided in Column node")
         End If
 
         '-----------------------------------------------
@@ -311,7 +311,7 @@ Public Class CompareChecker
 
 
     Private _ref_column_str As String
-    Private _ref_column_index As Integer
+    Private _ref_column_index As Integer = -1
     Private _my_column As DataColumn
     Private _ref_link As FileLink
     Private _my_link As FileLink
