@@ -60,7 +60,8 @@ Public Shared Function Create(ByVal benchmark As String, ByVal condition As Enum
             Case EnumBenchmarkType.DateType
                 ' The format index is kept so that later first values are parsed with the same
                 ' date pattern, and the same style, so that both compare in any time zone.
-                oCondition = New DateCondition(Date.ParseExact(benchmark, ConditionDateFormat.DateFormats(IsDateFormat(benchmark)), CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal), IsDateFormat(benchmark))
+                Dim formatIndex As Integer = IsDateFormat(benchmark)
+                oCondition = New DateCondition(Date.ParseExact(benchmark, ConditionDateFormat.DateFormats(formatIndex), CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal), formatIndex)
             Case EnumBenchmarkType.DateArray
                 ' The list's parts carry the format, so the first part's is taken.
                 oCondition = New DateCondition(benchmark, IsDateFormat(Strings.Split(benchmark, ",")(0)))
