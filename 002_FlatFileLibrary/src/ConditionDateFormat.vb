@@ -7,7 +7,7 @@ Module ConditionDateFormat
     ''' then.
     ''' </summary>
     Public Sub Initiate()
-        RegExpDateFormats = CompileRegExpDateFortmats()
+        RegExpDateFormats = CompileRegExpDateFormats()
         DateFormats = CompileDateFormats()
     End Sub
 
@@ -15,7 +15,7 @@ Module ConditionDateFormat
         Return Array.ConvertAll(CompileDateFormats("dd", "MM", "yyyy"), Function(format) format.Replace("[", "").Replace("]", ""))
     End Function
 
-    Public Function CompileRegExpDateFortmats() As String()
+    Public Function CompileRegExpDateFormats() As String()
         Dim day As String = "(0[1-9]|[12][0-9]|3[01])"
         Dim month As String = "(0[1-9]|1[012])"
         ' Accepts years from 1900 to 2199 only.

@@ -446,8 +446,8 @@ Public Class NumericCondition : Inherits Condition
     ''' Parts that are not numeric stay 0, and numeric parts are rounded to Integer, e.g. "1.6,x"
     ''' gives {2, 0}.
     ''' </summary>
-    Private Shared Function CSingleArray(ByVal str As String, ByVal delimeter As String) As Single()
-        Dim st() As String = Strings.Split(str, delimeter)
+    Private Shared Function CSingleArray(ByVal str As String, ByVal delimiter As String) As Single()
+        Dim st() As String = Strings.Split(str, delimiter)
         Dim i As Integer
         Dim result() As Single
         ReDim result(UBound(st))
@@ -854,8 +854,8 @@ Public Class DateCondition : Inherits Condition
     End Property
 
 #Region "Shared Functions"
-    Private Shared Function CDateArray(ByVal value As String, ByVal format As String, Optional ByVal delimeter As String = ",") As Date()
-        Dim st() As String = Strings.Split(value, delimeter)
+    Private Shared Function CDateArray(ByVal value As String, ByVal format As String, Optional ByVal delimiter As String = ",") As Date()
+        Dim st() As String = Strings.Split(value, delimiter)
         Dim i As Integer
         Dim result(UBound(st)) As Date
         For i = 0 To UBound(result)

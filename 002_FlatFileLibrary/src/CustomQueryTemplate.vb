@@ -61,17 +61,17 @@ Partial Public Class CustomQueryTemplate
                 Dim fld As XPathNavigator
                 Dim list_of_fields As XPathNodeIterator
                 Dim node As XPathNavigator
-                Dim defination As XPathNavigator
-                Dim definationList As XPathNodeIterator
+                Dim definitionNav As XPathNavigator
+                Dim parameterList As XPathNodeIterator
                 Dim condition As EnumOperator
                 Dim value As String
 
                 ' only one node (Query) will be returned
                 fields.MoveNext()
                 node = fields.Current
-                defination = node.CreateNavigator
-                defination.MoveToChild("From", "")
-                parent.TableName = defination.InnerXml()
+                definitionNav = node.CreateNavigator
+                definitionNav.MoveToChild("From", "")
+                parent.TableName = definitionNav.InnerXml()
                 list_of_fields = node.Select("WhereFields/*")
                 For Each fld In list_of_fields
                     ' Fields without an Attribute are fixed conditions taken from the template
@@ -80,24 +80,24 @@ Partial Public Class CustomQueryTemplate
                     If String.IsNullOrEmpty(attribute) Then
                         parent.AddField(fld)
                     Else
-                        defination = xComponent.CreateNavigator
+                        definitionNav = xComponent.CreateNavigator
                         ' An attribute on the usage element takes precedence over a Parameter
                         ' child of the same name. Such a field is flagged, so GetNode writes it
                         ' back as an attribute.
-                        If defination.MoveToAttribute(attribute, "") Then
+                        If definitionNav.MoveToAttribute(attribute, "") Then
                             vf = New ValueFieldCondition(fld, parent, xComponent.GetAttribute(attribute, ""))
                             parent.AddField(vf)
                             _template_fields.Add(New TemplateField(vf, attribute, True))
                         Else
-                            definationList = xComponent.Select("Parameter[@Name='" & attribute & "']")
+                            parameterList = xComponent.Select("Parameter[@Name='" & attribute & "']")
                             ' If no Parameter matches, or more than one does, the field is left
                             ' out of both the query and Fields.
-                            If definationList.Count = 1 Then
-                                For Each defination In definationList
-                                    value = defination.GetAttribute("Value", "")
+                            If parameterList.Count = 1 Then
+                                For Each definitionNav In parameterList
+                                    value = definitionNav.GetAttribute("Value", "")
                                     ' The operator comes from the Parameter's Condition text, and
                                     ' its Value is passed along with it.
-                                    condition = FlatFileLibrary.Condition.GetOperatorType(defination.GetAttribute("Condition", ""), value)
+                                    condition = FlatFileLibrary.Condition.GetOperatorType(definitionNav.GetAttribute("Condition", ""), value)
                                     vf = New ValueFieldCondition(fld, parent, value, condition)
                                     parent.AddField(vf)
                                     _template_fields.Add(vf, attribute)

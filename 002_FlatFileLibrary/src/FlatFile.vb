@@ -183,17 +183,17 @@ Imports System.ComponentModel.TypeDescriptor
         '######### checks needed:
         'header values not empty
         'no duplicate header/column values.  
-        Dim columNr As Integer = 1
+        Dim columnNumber As Integer = 1
         For Each header As String In file.Header
             'A little validation here needed. If a column name is an empty sting
             'it doesn't contain any parsable value. Return an error for the user here.
             If Replace(header, " ", "") = "" Then
-                Throw New FileFormatException("Header of the column(" & columNr & ") in the sample file [" & fileAlias & "] is empty.")
+                Throw New FileFormatException("Header of the column(" & columnNumber & ") in the sample file [" & fileAlias & "] is empty.")
             End If
             'If the same column occurs more than once for the same file, make sure we don't add it.
             If file.ColumnExists(header) Then Throw New FileFormatException("Column name [" & header & "] is duplicated in the file [" & file.AliasName & "].")
             file.Columns.Add(New FileColumn(file, header))
-            columNr += 1
+            columnNumber += 1
         Next
 
         Return file
@@ -440,14 +440,14 @@ Imports System.ComponentModel.TypeDescriptor
                 streamReader.Close()
             End If
         End Try
-        Dim columIndex As Integer = 0
+        Dim columnIndex As Integer = 0
         ' Column.Index is renumbered 0, 1, 2 in ColumnsToLoad order after the sort. This is
         ' the value's position in the rows built by AddLine, which walks the same list.
         ' IndexInFile stays the position in the raw line. For example, a column at file
         ' position 5 that is loaded second gets Index 1.
         For Each column In ColumnsToLoad
-            column.Index = columIndex
-            columIndex += 1
+            column.Index = columnIndex
+            columnIndex += 1
         Next
         OnLoaded(New System.EventArgs)
         Return True

@@ -396,7 +396,7 @@ Public Class FlatFileSchema
         RaiseEvent FileLoaded(sender, e)
     End Sub
 
-    Friend Sub onFileVaidating(ByVal sender As Object, ByVal e As System.EventArgs)
+    Friend Sub onFileValidating(ByVal sender As Object, ByVal e As System.EventArgs)
         RaiseEvent FileValidating(sender, e)
     End Sub
 
@@ -684,7 +684,7 @@ Public Class FlatFileSchema
         _files.Add(item)
         ' File events are routed through this set so callers subscribe in one place.
         AddHandler item.Validated, AddressOf onFileValidated
-        AddHandler item.Validating, AddressOf onFileVaidating
+        AddHandler item.Validating, AddressOf onFileValidating
         AddHandler item.Loading, AddressOf onFileLoading
         AddHandler item.Loaded, AddressOf onFileLoaded
         item.ChangeDatasourceSet(Me)

@@ -87,8 +87,8 @@ Partial Public MustInherit Class QueryChecker
             xNav1.MoveToChild("From", "")
             Me.TableName = xNav1.InnerXml
 
-            Dim childen As XPathNodeIterator = xNav.Select("WhereFields/*")
-            For Each xNav2 As XPathNavigator In childen
+            Dim children As XPathNodeIterator = xNav.Select("WhereFields/*")
+            For Each xNav2 As XPathNavigator In children
                 Me.AddField(xNav2)
             Next
         Else
