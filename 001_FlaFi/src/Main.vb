@@ -12,7 +12,7 @@ Module Main
     Private Const LineSeparator As String = "--------------------------------------------"
     Const pSilent As String = "-silent"
     'Used to notify process that checks should be cancelled.
-    Private do_checks As AutoResetEvent
+    Private cancel_checks As AutoResetEvent
     Private waiting_for_key As Boolean
     ''' <summary>
     ''' WithEvents is what wires files_Validated to the schema's Validated event, including for the
@@ -92,8 +92,8 @@ Module Main
             End Try
             Try
                 'Run the validation.
-                do_checks = files.RunChecks()
-                If do_checks IsNot Nothing Then
+                cancel_checks = files.RunChecks()
+                If cancel_checks IsNot Nothing Then
                     NotifyUser("Validation Started: " & Now)
                     NotifyUser("Press [c] to cancel validation.")
                     NotifyUser(LineSeparator)
@@ -166,7 +166,7 @@ halt:
             _error_level = level
         End If
     End Sub
-    Public Sub AllChecksCompleate(ByVal sender As Object, ByVal result As SchemaValidatedEventArgs)
+    Public Sub AllChecksComplete(ByVal sender As Object, ByVal result As SchemaValidatedEventArgs)
         'Handles Error Level because the validation is completed
         _validation_complete = True
     End Sub
@@ -195,7 +195,7 @@ halt:
             'reset line
             ConsoleCleanLine()
         Else
-            ConsloleAddDot()
+            ConsoleAddDot()
         End If
     End Sub
     Public Sub CheckCancellation(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
@@ -206,12 +206,12 @@ halt:
             waiting_for_key = True
             ' A zero timeout polls without blocking. On an AutoResetEvent a successful wait also
             ' resets the event.
-            If do_checks IsNot Nothing AndAlso do_checks.WaitOne(0, False) Then
+            If cancel_checks IsNot Nothing AndAlso cancel_checks.WaitOne(0, False) Then
                 waiting_for_key = False
             End If
             key = Console.ReadKey(False)
             If UCase(key.KeyChar) = "C" Then
-                do_checks.Set()
+                cancel_checks.Set()
             Else
                 ' Any other key is read past, so a later c still cancels.
                 waiting_for_key = False
@@ -228,7 +228,7 @@ halt:
         Next
         Console.CursorLeft = 0
     End Sub
-    Public Sub ConsloleAddDot()
+    Public Sub ConsoleAddDot()
         ' Dots stop at column 70.
         If Console.CursorLeft < 70 Then
             Console.Write(".")

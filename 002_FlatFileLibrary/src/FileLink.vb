@@ -179,19 +179,19 @@ Partial Public Class FileLink
         End If
 
 
-        Dim fg, pk As DataColumn
+        Dim fk, pk As DataColumn
 
-        fg = _fk
+        fk = _fk
         pk = _pk
 
-        If fg Is Nothing Then
+        If fk Is Nothing Then
             GlobalErr.logger.LogError("Foreign Key column name is wrong", func)
             Return False
         End If
 
         ' Rows are read by column index, so the index must be assigned (0 or more) before
         ' indexing.
-        If fg.Index < 0 Then
+        If fk.Index < 0 Then
             GlobalErr.logger.LogError("Foreign Key column Index has not been assigned: " & _fk.FullName & "", func)
             Return False
         End If
@@ -205,12 +205,12 @@ Partial Public Class FileLink
         ' Example: foreign keys "A", "", "B" against primary keys "B", "A" give _index =
         ' [[0,1],[1],[2,0]]. The row with the empty key gets an entry without a match.
         Dim pKey, fKey As String
-        Dim errored As Boolean = False
+        Dim matched As Boolean = False
         Dim row, lookupIndex As Integer
         row = 0
-        For row = 0 To fg.Table.Rows - 1 Step 1
-            fKey = fg(row)
-            errored = False
+        For row = 0 To fk.Table.Rows - 1 Step 1
+            fKey = fk(row)
+            matched = False
             Dim values As List(Of Integer) = New List(Of Integer)
 
             ' The row number is stored as the entry's first item; every row has its entry.
@@ -223,9 +223,8 @@ Partial Public Class FileLink
                     ' holds at most two items.
                     If Len(pKey) > 0 AndAlso CompareKeys(fKey, pKey) Then
                         values.Add(lookupIndex)
-                        ' Here errored means a match was found; an error is raised only while it
-                        ' stays False.
-                        errored = True
+                        ' An error is raised only for a row left without a match.
+                        matched = True
                         Exit For
                     End If
                     lookupIndex += 1
@@ -236,11 +235,11 @@ Partial Public Class FileLink
 
             ' An error is recorded only when Enforce is set and there is either no Where clause or
             ' it holds for this row. AddError gets the 1-based row number.
-            If errored = False AndAlso _enforce Then
+            If matched = False AndAlso _enforce Then
                 'throw the error if none of the primary keys match
                 If _where Is Nothing OrElse _where.Evaluate(row) Then
                     ' The error records the action, which is applied to the row through AddAction.
-                    File.AddError(fg, row + 1, _action, fKey, Me)
+                    File.AddError(fk, row + 1, _action, fKey, Me)
                     currentAction = _action
                 End If
 

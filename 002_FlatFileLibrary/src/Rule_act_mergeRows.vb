@@ -143,11 +143,11 @@ Public Class MergeProcessor
     ''' </summary>
     Private Function Concatenate(ByVal master As DuplicateRecordsCollection) As String
         Dim _is_started As Boolean
-        Dim _original_value As String = ""
+        Dim _merged_value As String = ""
         ' StartWith and EndWith are read from the master row only. A column-based StartWith
         ' therefore takes the master's value.
         If Me._start_with IsNot Nothing AndAlso Not String.IsNullOrEmpty(Me.StartWith(master.MasterRow)) Then
-            _original_value = Me.StartWith(master.MasterRow)
+            _merged_value = Me.StartWith(master.MasterRow)
         End If
         _is_started = True
         Dim temp As String = ""
@@ -156,13 +156,13 @@ Public Class MergeProcessor
             If _is_started Then
                 _is_started = False
             Else
-                _original_value &= Me._join_with
+                _merged_value &= Me._join_with
             End If
-            _original_value &= Me._source_column(row)
+            _merged_value &= Me._source_column(row)
         Next
-        If Me._end_with IsNot Nothing Then _original_value &= " " & Me._end_with.Value(master.MasterRow)
+        If Me._end_with IsNot Nothing Then _merged_value &= " " & Me._end_with.Value(master.MasterRow)
 
-        Return _original_value
+        Return _merged_value
     End Function
 
     Public Sub New(ByVal definition As System.Xml.XPath.IXPathNavigable, ByVal action As RowAction)
