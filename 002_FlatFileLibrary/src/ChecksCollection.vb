@@ -45,7 +45,7 @@ Partial Public MustInherit Class ChecksCollection
             If Not ch.Initiate() Then Return False
         Next
         If Me.Where IsNot Nothing Then
-            If Not CType(Me.Where, ChecksCollection).Initiate() Then Return False
+            If Not Me.Where.Initiate() Then Return False
         End If
         Return True
     End Function

@@ -208,10 +208,8 @@ ByVal allowBlankValues As Boolean) As Condition
     ''' </summary>
     Public Shared Function GetOperatorType(ByVal operatorText As String, ByVal value As String) As EnumOperator
         'Returns EnumOperator.IsNotSet if operatorText IsNot recognized
-        Dim st As String
         If operatorText Is Nothing Then Return EnumOperator.IsNotSet
-        st = operatorText.ToUpper(CultureInfo.InvariantCulture)
-        Select Case st
+        Select Case operatorText.ToUpper(CultureInfo.InvariantCulture)
             Case "="
                 If String.IsNullOrEmpty(value) Then Return EnumOperator.IsNull
                 Return EnumOperator.IsEqual

@@ -111,11 +111,7 @@ Public Class DelimitedFile : Inherits FlatFile
         ' If the line ends inside an open qualifier, the last value is not added: a,"b gives {a}.
         If flag Then items.Add(current_symbol)
 
-        Dim ret As New List(Of String)
-        For symbols = 0 To items.Count - 1
-            ret.Add(items.Item(symbols))
-        Next
-        Return ret.ToArray()
+        Return items.ToArray()
     End Function
 
     Public Overrides Function JoinLine(ByVal valuesArray As System.Collections.Generic.ICollection(Of String)) As String

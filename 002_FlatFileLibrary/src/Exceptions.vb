@@ -164,9 +164,8 @@ Public Class ColumnExistsException
 
     Sub New(ByVal message As String, ByVal innerException As System.Exception, ByVal table As DataTable, ByVal column As TableColumn)
         MyBase.New(message, innerException)
-        ' table must be a DataTable and column a DataColumn, or the cast throws
-        ' InvalidCastException.
-        _table = CType(table, DataTable)
+        ' column must be a DataColumn, or the cast throws InvalidCastException.
+        _table = table
         _column = CType(column, DataColumn)
     End Sub
 

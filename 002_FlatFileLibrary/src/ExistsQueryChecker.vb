@@ -23,8 +23,7 @@ Public Class ExistsQueryChecker
         MyBase.New(xmlDefinition, CType(parent, GeneralChecker), column)
 
         Dim xNavigator As XPathNavigator = xmlDefinition.CreateNavigator
-        Dim existsValue As Boolean = Boolean.Parse(xNavigator.GetAttribute("Exists", ""))
-        _exists = existsValue
+        _exists = Boolean.Parse(xNavigator.GetAttribute("Exists", ""))
     End Sub
 
     Public Overrides Property Cardinality() As CardinalityType

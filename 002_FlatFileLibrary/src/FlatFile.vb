@@ -241,8 +241,7 @@ Imports System.ComponentModel.TypeDescriptor
                 Dim column As FileColumn
 
                 Do
-                    Dim nodeName As String = x.Name
-                    Select Case nodeName
+                    Select Case x.Name
                         Case "Columns"
                             Dim columns As XPathNodeIterator = x.SelectChildren("Column", "")
                             For Each node In columns
@@ -395,8 +394,6 @@ Imports System.ComponentModel.TypeDescriptor
     Public Overrides Function Load(ByVal wait As AutoResetEvent) As Boolean
         _stopProcess = wait
         OnLoading(New System.EventArgs)
-        Dim statusNumber As Integer = 4
-        Dim statusCode As String = statusNumber.ToString("D4")
         Dim column As DataColumn
         Dim line As String
         Dim filePath As String = GetFullPath()
@@ -426,11 +423,9 @@ Imports System.ComponentModel.TypeDescriptor
             ' reads only data lines into an empty table.
             Reset()
             ColumnsToLoadSort()
-            Dim currenLineNumber As Integer = 0
             Do Until streamReader.EndOfStream
                 line = streamReader.ReadLine
                 AddLine(line)
-                currenLineNumber += 1
                 ' Checked after each line. A stop request throws InterruptedException, and
                 ' Finally still closes the reader.
                 Interrupted()
@@ -836,8 +831,7 @@ Imports System.ComponentModel.TypeDescriptor
     ''' </summary>
     Public Property Name() As String
         Get
-            Dim x As String = _name
-            Return x
+            Return _name
         End Get
         Set(ByVal Value As String)
             _name = Value

@@ -4,7 +4,7 @@ Imports System.Xml.Serialization
 Imports System.Xml.Schema
 Imports System.ComponentModel
 
-Imports FlatFileLibrary.ReadExpression
+Imports FlatFileLibrary.ReplaceExpression
 
 <System.Xml.Serialization.XmlRootAttribute("Files", IsNullable:=False)> _
 Public Class FlatFileSchema
@@ -140,7 +140,7 @@ Public Class FlatFileSchema
     Public ReadOnly Property Files() As IEnumerable(Of FlatFile)
         <DebuggerStepThrough()> _
         Get
-            Return DirectCast(_files, IEnumerable(Of FlatFile))
+            Return _files
         End Get
     End Property
 

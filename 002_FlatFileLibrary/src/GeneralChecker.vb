@@ -9,12 +9,12 @@ Partial Public MustInherit Class GeneralChecker
     Protected _column As DataColumn
     Protected _wait As System.Threading.AutoResetEvent
     Protected Shared Function SetLink(ByVal parent As IDataRule, ByRef column As DataColumn, ByRef link As FileLink) As Boolean
-        Dim alias_ As Object = column.Datasource.AliasName
-        If parent.Column.Datasource.LinkExists(CStr(alias_)) Then
-            link = parent.Column.Datasource.GetLink(CStr(alias_))
+        Dim alias_ As String = column.Datasource.AliasName
+        If parent.Column.Datasource.LinkExists(alias_) Then
+            link = parent.Column.Datasource.GetLink(alias_)
             column = link.Lookup.Column(column.Name)
         Else
-            GlobalErr.logger.LogError(CStr("File link does not exist: from " & alias_ & " to " & parent.Column.Datasource.AliasName), "SetLink")
+            GlobalErr.logger.LogError("File link does not exist: from " & alias_ & " to " & parent.Column.Datasource.AliasName, "SetLink")
             Return False
         End If
         Return True
@@ -196,9 +196,8 @@ Partial Public MustInherit Class GeneralChecker
             Me.Column = Column
         End If
 
-        Dim i As Integer = 0
         Dim ac As RowAction
-        For Row As Integer = i To Column.Datasource.Rows - 1
+        For Row As Integer = 0 To Column.Datasource.Rows - 1
             ac = Nothing
 
             If _where Is Nothing OrElse _where.Evaluate(Row) Then
@@ -319,9 +318,7 @@ Partial Public MustInherit Class GeneralChecker
 
     Public Property Where() As AndChecksCollection
         Get
-            Dim r As AndChecksCollection
-            r = _where
-            Return r
+            Return _where
         End Get
         Set(ByVal value As AndChecksCollection)
             _where = value

@@ -17,7 +17,6 @@ Public Class MappedFieldCondition
     Public Sub New(ByVal definition As IXPathNavigable, ByVal owner As QueryChecker, ByVal column As DataColumn)
         MyBase.New(definition, owner)
         _column = column
-        Dim xComponent As XPathNavigator = definition.CreateNavigator
     End Sub
 
     ''' <summary>

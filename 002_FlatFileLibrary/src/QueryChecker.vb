@@ -142,7 +142,7 @@ Partial Public MustInherit Class QueryChecker
                     End If
 
                     cmd &= .ConditionText
-                    .AddParameters(CType(Me._cmd, OleDbCommand))
+                    .AddParameters(Me._cmd)
                     ' A mapped field adds one parameter, the last so far; the others add any number.
                     If .Type = FieldConditionType.Mapping Then _mapped_parameters.Add(_cmd.Parameters.Cast(Of OleDbParameter).Last())
                 End With
@@ -160,7 +160,6 @@ Partial Public MustInherit Class QueryChecker
     End Function
 
     Public Overrides Function Evaluate(ByVal row As Integer) As Boolean
-        Dim today As String = "SYSDATE"
         CurrentValue = Column(row)
 
         For Each param As OleDbParameter In _mapped_parameters
@@ -173,10 +172,7 @@ Partial Public MustInherit Class QueryChecker
     End Function
 
     Public Overrides Function Clone() As Object
-        Dim c As QueryChecker
-        c = CType(MyBase.MemberwiseClone, QueryChecker)
-
-        Return c
+        Return MyBase.MemberwiseClone
     End Function
 
     Public Overrides Function Initiate() As Boolean

@@ -169,9 +169,8 @@ Public MustInherit Class RowAction
     ''' details.
     ''' </summary>
     Friend Overridable Function GetNode(ByVal document As System.Xml.XmlDocument) As System.Xml.XmlNode
-        Dim name As String = Me.Name
         Dim action_node As System.Xml.XmlNode = document.CreateElement("Action")
-        Dim action_type_node As System.Xml.XmlNode = document.CreateElement(name)
+        Dim action_type_node As System.Xml.XmlNode = document.CreateElement(Me.Name)
         action_node.AppendChild(action_type_node)
         Return action_node
     End Function

@@ -150,7 +150,6 @@ Public Class MergeProcessor
             _merged_value = Me.StartWith(master.MasterRow)
         End If
         _is_started = True
-        Dim temp As String = ""
         Dim row As Integer
         For Each row In master
             If _is_started Then
@@ -167,7 +166,6 @@ Public Class MergeProcessor
 
     Public Sub New(ByVal definition As System.Xml.XPath.IXPathNavigable, ByVal action As RowAction)
         Dim node As XPathNodeIterator
-        Dim elements As New List(Of Integer)
         Me._action = action
 
         Dim xml_element As System.Xml.XPath.XPathNavigator = definition.CreateNavigator

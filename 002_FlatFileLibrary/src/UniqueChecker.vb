@@ -9,7 +9,7 @@ Partial Public Class UniqueChecker
     ''' checker.
     ''' </summary>
     Public Overrides Function Clone() As Object
-        Return CType(MemberwiseClone(), UniqueChecker)
+        Return MemberwiseClone()
     End Function
 
     Sub New(ByVal parent As IDataRule, ByVal column As DataColumn)

@@ -116,7 +116,7 @@ Partial Public Class ValueChecker
                 _cond.AllowBlankValues = Column.AllowBlankValues
             End If
         End If
-        If Not Where Is Nothing AndAlso Not CType(Me.Where, ChecksCollection).Initiate() Then
+        If Not Where Is Nothing AndAlso Not Me.Where.Initiate() Then
             Return False
         End If
         Return True
