@@ -106,7 +106,7 @@ Public Class SchemaTests
     End Sub
 
     ''' <summary>
-    ''' Runs the example host (002_FlatFileLibrary/example, built for .NET Framework) under Mono in a
+    ''' Runs the example host (FlatFileLibrary/example, built for .NET Framework) under Mono in a
     ''' virtual display, and presses Enter on each message box, as a user closes it.
     ''' </summary>
     <Fact>
@@ -153,7 +153,7 @@ Public Class SchemaTests
     Private Shared ReadOnly Property DefinitionCheck() As String
         Get
             Dim configuration As String = New DirectoryInfo(AppContext.BaseDirectory).Parent.Name
-            Return Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "..", "002_FlatFileLibrary", "example", "bin", configuration, "net48", "DefinitionCheck.exe"))
+            Return Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "..", "FlatFileLibrary", "example", "bin", configuration, "net48", "DefinitionCheck.exe"))
         End Get
     End Property
 
