@@ -558,6 +558,7 @@ Imports System.ComponentModel.TypeDescriptor
     End Function
 
     Public Sub WriteHeader(ByVal stream As StreamWriter)
+        If Not HasHeader Then Return
         Dim line As String = JoinLine(Header)
         If stream IsNot Nothing Then stream.WriteLine(line)
     End Sub

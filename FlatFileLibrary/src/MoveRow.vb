@@ -86,7 +86,7 @@ Public Class MoveRow
 
     ''' <summary>
     ''' Deletes the target file so that output from earlier runs does not remain. It then creates
-    ''' the folder if needed and writes the header.
+    ''' the folder if needed and writes the header, where the file has one.
     ''' </summary>
     Public Sub InitiateOutput()
         'In the case of the moverow we leave the original table as it is. So

@@ -50,6 +50,18 @@ Public Class ActionTests
     End Sub
 
     <Fact>
+    Public Sub MoveOnAFileWithoutAHeaderWritesNoHeaderLine()
+        Using work As New Workspace()
+            Dim rows As String() = {"K001Alpha    000120", "K002Be       -00045", "K003Gamma-Ray000009", "K004Delta    -00007"}
+            work.Write("fixed.dat", rows)
+            Assert.True(work.Validate("<File Name=""fixed.dat"" Alias=""Fix"" Type=""Fixed"" SaveTo=""out\fixed.dat""><Columns><Column Name=""Code"" StartAt=""1"" Length=""4""/>" &
+                "<Column Name=""Qty"" StartAt=""14"" Length=""6""><Value Column=""Qty"" Condition=""&gt;"" Value=""0""><Action><Move Path=""side\fixed.dat""/></Action></Value></Column></Columns></File>"))
+            Assert.Equal({rows(0), rows(2)}, work.Lines("out/fixed.dat"))
+            Assert.Equal({rows(1), rows(3)}, work.Lines("side/fixed.dat"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CopyWritesTheFailingRowsToItsPathAndKeepsThem()
         Using work As New Workspace()
             Assert.True(Validate(work, QtyRule("<Copy Path=""copied\rows.csv""/>")))
